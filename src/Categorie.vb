@@ -1,6 +1,6 @@
-Imports RentaRo
+Imports TPSqlServer
 Imports System.Data.SqlClient
-Imports ZalnoNix
+Imports TPCommon
 
 ''' <summary>
 ''' Data access for product categories. Codes are unique (see CheckItem), and GetItemID can

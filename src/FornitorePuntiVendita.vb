@@ -1,9 +1,9 @@
 Option Explicit On
 Option Strict On
 
-Imports RentaRo
+Imports TPSqlServer
 Imports System.Data.SqlClient
-Imports ZalnoNix
+Imports TPCommon
 
 
 Public Class FornitorePuntiVendita
@@ -419,7 +419,7 @@ Public Class FornitorePuntiVendita
         ItemRow.Item(TableField_CodTipoTrasmOrdine) = Item.CodTipoTrasmOrdine.ToString("D")
 
         Dim FiltroTipi As String = String.Format("{0} = {1:D}", "Codice", Item.CodTipoTrasmOrdine)
-        ItemRow.Item(TableField_DescrTipoTrasmOrdine) = TipiTrasmOrdine.Select(FiltroTipi).Item(0).Item("Descrizione").ToString
+        ItemRow.Item(TableField_DescrTipoTrasmOrdine) = TipiTrasmOrdine.Select(FiltroTipi)(0).Item("Descrizione").ToString
 
         ItemRow.Item(TableField_Ordini_IndirizzoMail) = Item.Ordini_IndirizzoMail
         ItemRow.Item(TableField_Ordini_FTPCheckUploadSize) = Item.Ordini_FTPCheckUploadSize

@@ -123,7 +123,7 @@ Public Class OperatoriProduzione
     End Sub
 
     Public Sub DelItem(ByRef Item As OperatoreProduzione)
-        Dim sp As New MSSqlServer.StoredProcedureProperty("uspDelRepProd")
+        Dim sp As New MSSqlServer.StoredProcedureProperty("uspDelOperatoreProd")
         sp.ParametersName = New String() {"@" & TableField_ID, "@" & TableField_TimeStampCol}
         sp.ParametersValue = New Object() {Item.ID, Item.TimeStamp}
         Dim ms As New MSSqlServer

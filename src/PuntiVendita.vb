@@ -155,7 +155,7 @@ Public Class PuntiVendita
     ''' <summary>
     ''' Code of the store that the parameterless GetItemID picks.
     ''' </summary>
-    Public Function GetItemCode() As String
+    Public Overloads Function GetItemCode() As String
         Return GetItemCode(GetItemID)
     End Function
 

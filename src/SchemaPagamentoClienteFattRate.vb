@@ -1,4 +1,4 @@
-Imports RentaRo
+Imports TPSqlServer
 Imports System.Data.SqlClient
 
 ''' <summary>
