@@ -109,7 +109,7 @@ Public Class RepartiStatSede
 
     Function GetItemID(IDPV As Integer, Codice As String, Optional MakeItem As Boolean = False) As Integer
         Dim toRet As Integer = -1
-        Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE IDPV = {2} AND Codice = '{3}'", _
+        Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE Codice = '{3}'", _
                                            TableField_ID, TableName, IDPV, If(Codice, "").Replace("'", "''"))
         Dim sql As New MSSqlServer()
         Dim res As Object = sql.ExecuteScalar(sSQL, _DBConn)

@@ -307,7 +307,6 @@ Public Class TdsType
     ''' where the column is an expression.</summary>
     Public Shared Function FromDeclared(Declared As String, Values As IEnumerable(Of Object)) As TdsType
         Dim D = If(Declared, "").ToUpperInvariant()
-        Dim Numbers = Text.RegularExpressions.Regex.Match(D, "\((\d+)\s*(?:,\s*(\d+))?\)")
         Select Case True
             Case D.StartsWith("BIGINT") : Return New TdsType With {.Kind = Kinds.Int, .Size = 8}
             Case D.StartsWith("SMALLINT") : Return New TdsType With {.Kind = Kinds.Int, .Size = 2}
@@ -317,9 +316,10 @@ Public Class TdsType
                 Dim Wide = Values.Any(Function(V) TypeOf V Is Long AndAlso (CLng(V) > Integer.MaxValue OrElse CLng(V) < Integer.MinValue))
                 Return New TdsType With {.Kind = Kinds.Int, .Size = If(Wide, 8, 4)}
             Case D.StartsWith("DECIMAL") OrElse D.StartsWith("NUMERIC")
-                Return New TdsType With {.Kind = Kinds.Decimal, .Size = 17,
-                    .Precision = If(Numbers.Success, CByte(Numbers.Groups(1).Value), CByte(18)),
-                    .Scale = If(Numbers.Groups(2).Success, CByte(Numbers.Groups(2).Value), CByte(0))}
+                ' SQLite gives the type name without its (precision, scale): the values set the scale.
+                Dim Scale = Values.Where(Function(V) V IsNot Nothing AndAlso Not TypeOf V Is DBNull).
+                    Select(Function(V) CInt((Decimal.GetBits(Convert.ToDecimal(V, CultureInfo.InvariantCulture))(3) >> 16) And &HFF)).DefaultIfEmpty(0).Max()
+                Return New TdsType With {.Kind = Kinds.Decimal, .Size = 17, .Precision = 38, .Scale = CByte(Math.Min(Scale, 10))}
             Case D.Contains("MONEY") : Return New TdsType With {.Kind = Kinds.Decimal, .Size = 17, .Precision = 19, .Scale = 4}
             Case D.StartsWith("FLOAT") OrElse D.StartsWith("REAL") OrElse D.StartsWith("DOUBLE") : Return New TdsType With {.Kind = Kinds.Float, .Size = 8}
             Case D.Contains("BINARY") OrElse D.Contains("ROWVERSION") OrElse D.Contains("TIMESTAMP") OrElse D.Contains("BLOB") OrElse D.Contains("IMAGE")
