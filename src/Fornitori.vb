@@ -1,4 +1,4 @@
-Imports TPCommon
+﻿Imports TPCommon
 Imports TPSqlServer
 
 ''' <summary>
@@ -509,9 +509,7 @@ Public Class Fornitori
             GetItem.DataImportAnag = dbRead(TableField_DataImportAnag)
             GetItem.IDUnitaMisuraAcq = dbRead(TableField_IDUnitaMisuraAcq)
             GetItem.FLPrezziCartone = dbRead(TableField_FLPrezziCartone)
-            ' The FLVarArtInfo column is not read. After GetItem the field always holds an
-            ' empty array, and UpdItem sends whatever the field holds.
-            GetItem.FLVarArtInfo = New Byte() {}
+            GetItem.FLVarArtInfo = dbRead(TableField_FLVarArtInfo)
             GetItem.IDSchemaPagForn = dbRead(TableField_IDSchemaPagForn)
 
             GetItem.Referente1_Nominativo = dbRead(TableField_Referente1_Nominativo).ToString
