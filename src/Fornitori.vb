@@ -1,4 +1,4 @@
-﻿Imports TPCommon
+Imports TPCommon
 Imports TPSqlServer
 
 ''' <summary>

@@ -409,6 +409,7 @@ Public Class PuntiVendita
         While SQLDr.Read
             Ris.Add(SQLDr("Codice").ToString)
         End While
+        SQLDr.Close()
 
         Return Ris
     End Function
