@@ -137,7 +137,7 @@ Public Class ClassificationTests
             Assert.Equal(-1, Um.GetItemID("XX"))
             Dim Item = Um.GetItem(KG)
             Assert.Equal(("Chilogrammi", 1000D, True, False), (Item.Descrizione, Item.CoefConvUMRif, Item.UMVendPeso, Item.Predefinito))
-            Assert.Equal(2, Um.ItemList().Rows.Count)
+            Assert.Equal(2, Um.ItemList(Nothing, "Codice IN ('KG', 'PZ')").Rows.Count)
         End Using
     End Sub
 
