@@ -120,6 +120,11 @@ Public Class PaymentsTests
             Item.SetDefault()
             Item.IDClienteFatt = 700 : Item.CodTipo = PagamentiBase.PagamentiBase_Tipo.Bonifico : Item.Data = #1/15/2026# : Item.CROBonifico = "CRO1"
             Pag.AddItem(Item)
+            Dim Later = Item
+            Later.Data = #1/20/2026#
+            Pag.AddItem(Later)
+            Assert.Equal({Later.ID.ToString}, Pag.GetPageIDs(1, 1, "IDClienteFatt = 700"))
+            Assert.Equal({Item.ID.ToString}, Pag.GetPageIDs(2, 1, "IDClienteFatt = 700"))
 
             Dim Link As New PagamentoScadenzeClienteFatt.PagamentoScadenzaClienteFatt
             Link.SetDefault()
