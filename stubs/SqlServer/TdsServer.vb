@@ -138,7 +138,8 @@ Public Class TdsServer
     End Function
 
     Private Sub Batch(Message As Byte(), Reply As TokenWriter)
-        Dim SQL = Encoding.Unicode.GetString(Message, SkipAllHeaders(Message), Message.Length - SkipAllHeaders(Message))
+        Dim Start = SkipAllHeaders(Message)
+        Dim SQL = Encoding.Unicode.GetString(Message, Start, Message.Length - Start)
         Try
             Dim Result = Engine.Execute(SQL, Nothing)
             WriteItems(Reply, Result, &HFD)
