@@ -73,6 +73,8 @@ Public Class SqlEngine
         Db.CreateFunction("GETDATE", Function() Date.Now.ToString(DateFormat, CultureInfo.InvariantCulture))
         Db.CreateFunction("ROWVERSION_BYTES", Function(Value As Long) BitConverter.GetBytes(Value).Reverse().ToArray())
         Db.CreateFunction("DATEPART", Function(Part As String, Value As Object) DatePart(Part, Value))
+        ' SQL Server's default collation: case-insensitive, and blind to trailing blanks in "=".
+        Db.CreateCollation("CI_PAD", Function(X, Y) String.CompareOrdinal(X.TrimEnd(" "c).ToLowerInvariant, Y.TrimEnd(" "c).ToLowerInvariant))
     End Sub
 
     Private Shared Function DatePart(Part As String, Value As Object) As Object
@@ -91,7 +93,7 @@ Public Class SqlEngine
     End Function
 
     ''' <summary>One batch of the schema: a procedure is kept for the interpreter, a table gets
-    ''' case-insensitive text, SQLite identity and rowversion triggers, the rest runs as T-SQL.</summary>
+    ''' SQL Server's text collation, SQLite identity and rowversion triggers, the rest runs as T-SQL.</summary>
     Private Sub LoadBatch(Batch As String)
         Dim Proc = Regex.Match(Batch, "^CREATE\s+PROC(?:EDURE)?\s+(?:\[?dbo\]?\.)?\[?(\w+)\]?", RegexOptions.IgnoreCase)
         If Proc.Success Then
@@ -106,7 +108,7 @@ Public Class SqlEngine
         If Table.Success Then
             Dim SQL = Regex.Replace(Batch, "\b(INT|BIGINT)\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
             SQL = Regex.Replace(SQL, "\b(N?VARCHAR|N?CHAR|VARBINARY)\s*\(\s*MAX\s*\)", "$1", RegexOptions.IgnoreCase)
-            SQL = Regex.Replace(SQL, "\b(N?VARCHAR|N?CHAR)\b(\s*\(\s*\d+\s*\))?", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+            SQL = Regex.Replace(SQL, "\b(N?VARCHAR|N?CHAR)\b(\s*\(\s*\d+\s*\))?", "$0 COLLATE CI_PAD", RegexOptions.IgnoreCase)
             Run(Translate(SQL))
             Dim RowVersion = Regex.Match(Batch, "\[?(\w+)\]?\s+(ROWVERSION|TIMESTAMP)\b", RegexOptions.IgnoreCase)
             If RowVersion.Success Then
@@ -446,13 +448,19 @@ Public Class SqlEngine
                     Try
                         Rows.Types(C) = Reader.GetDataTypeName(C)
                     Catch Ex As InvalidOperationException
-                        Rows.Types(C) = "NVARCHAR"
                     End Try
+                    ' Without a value SQLite can't type an expression column (it says BLOB).
+                    If Rows.Types(C) Is Nothing OrElse Rows.Types(C) = "BLOB" Then Rows.Types(C) = ExpressionType(Text, Rows.Names(C))
                 End If
             Next
         End Using
         RowCount(0) = Rows.Rows.Count
         Return Rows
+    End Function
+
+    ''' <summary>The type SQL Server gives an expression column: int for DATEPART, else text.</summary>
+    Private Shared Function ExpressionType(SQL As String, Name As String) As String
+        Return If(Regex.IsMatch(SQL, "\bDATEPART\s*\([^()]*\)\s+(AS\s+)?\[?" & Regex.Escape(Name) & "\b", RegexOptions.IgnoreCase), "INT", "NVARCHAR")
     End Function
 
     Private Function Scalar(Text As String, Result As Outcome, RowCount As Integer()) As Object

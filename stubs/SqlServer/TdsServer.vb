@@ -456,7 +456,8 @@ Public Class ParamReader
                         If Length = 0 Then Return DBNull.Value
                         Dim Wide(7) As Byte
                         Raw.CopyTo(Wide, 0)
-                        If (Raw(Length - 1) And &H80) <> 0 Then
+                        ' TINYINT is unsigned; the wider integers are signed.
+                        If Length > 1 AndAlso (Raw(Length - 1) And &H80) <> 0 Then
                             For K = Length To 7
                                 Wide(K) = &HFF
                             Next

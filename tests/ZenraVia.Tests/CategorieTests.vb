@@ -64,6 +64,7 @@ Public Class CategorieTests
             Assert.NotEqual(-1, ID)
             Assert.Equal("Categoria MK1", Cat.GetItem(ID).Descrizione)
             Assert.Equal(ID, Cat.GetItemID("mk1 "))
+            Assert.Equal(Cat.GetItemID("TRL ", True), Cat.GetItemID("TRL ", True))
             Assert.Equal("Data", Cat.GetItem(Cat.GetItemID("MK2", True, "Data")).Descrizione)
         End Using
     End Sub

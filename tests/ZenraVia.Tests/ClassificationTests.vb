@@ -231,6 +231,7 @@ Public Class ClassificationTests
             Assert.Equal("21", Banchi.GetItem(ID).PrefissoEANSingleTicket)
             Assert.Equal(1, Banchi.ItemList(Nothing, "Numero = 3").Rows.Count)
             Assert.Equal("3", Banchi.GetItemCode(ID))
+            Assert.Equal(Banchi.GetItemID(255, True), Banchi.GetItemID(255))
 
             Dim Other As New BanchiBilancia.BancoBilancia
             Other.SetDefault()

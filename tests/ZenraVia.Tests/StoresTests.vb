@@ -113,6 +113,7 @@ Public Class StoresTests
         Using Cal As New PuntoVenditaCalendario(Db.DBParams)
             Dim Years = Cal.YearList(901).Rows.Cast(Of DataRow).Select(Function(R) CInt(R("Anno"))).ToArray()
             Assert.Equal({2024, 2023, Now.Year}, Years)
+            Assert.Equal(Now.Year, Cal.YearList(902).Rows.Cast(Of DataRow).Single()("Anno"))
             Dim Days = Cal.GetCalendarioPV(901, 2024)
             Assert.Equal({1, 2}, Days.Rows.Cast(Of DataRow).Select(Function(R) CInt(R("Giorno"))))
 
