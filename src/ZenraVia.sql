@@ -563,6 +563,7 @@ CREATE TABLE Fornitore_PuntoVendita (
     Ordini_FTPUserName NVARCHAR(255) NULL,
     Ordini_FTPUserPwd NVARCHAR(255) NULL,
     Ordini_FTPTimeOut SMALLINT NOT NULL DEFAULT (60),
+    OrdiniMF_PercCorrettiva DECIMAL(9,4) NOT NULL DEFAULT (0),
     TimeStampCol ROWVERSION
 )
 GO
@@ -793,7 +794,7 @@ CREATE TABLE PuntoVendita (
     FLDeposito BIT NOT NULL DEFAULT (0),
     ECommDataInvioVariazioni DATETIME NOT NULL DEFAULT ('19000101'),
     ECommDataRicezioneOrdini DATETIME NOT NULL DEFAULT ('19000101'),
-    FatturaPA_FLAbilitaExport NVARCHAR(100) NULL,
+    FatturaPA_FLAbilitaExport BIT NOT NULL DEFAULT (0),
     FatturaPA_IDNazione INT NOT NULL DEFAULT (-1),
     FatturaPA_Codice NVARCHAR(7) NOT NULL DEFAULT (''),
     FatturaPA_CodRegimeFiscale INT NOT NULL DEFAULT (0),
@@ -837,12 +838,11 @@ CREATE TABLE RegistratoreCassa (
     FP_DataBits TINYINT NOT NULL DEFAULT (8),
     FP_Parity TINYINT NOT NULL DEFAULT (0),
     FP_StopBits TINYINT NOT NULL DEFAULT (1),
-    FP_NumTransOnStart NVARCHAR(100) NULL,
+    FP_NumTransOnStart BIT NOT NULL DEFAULT (0),
     TPTouch_PathCartellaDati NVARCHAR(260) NULL,
     TPTouch_RemoteCmdAddress NVARCHAR(100) NULL,
     TPTouch_RemoteCmdPort INT NOT NULL DEFAULT (0),
     FP_DeviceName NVARCHAR(100) NULL,
-    IDClusterPrezzi INT NOT NULL DEFAULT (-1),
     TimeStampCol ROWVERSION
 )
 GO
@@ -1162,6 +1162,9 @@ SELECT pv.IDPV, ISNULL(pv.IDClusterPrezzi, -1) AS IDClusterPrezzi, pv.Codice, pv
     pv.DataAttivazione, pv.DataDisattivazione, pv.IndirizzoEMail, pv.FLMagEsterno, pv.FLDeposito, pv.ECommDataInvioVariazioni, pv.ECommDataRicezioneOrdini,
     pv.FatturaPA_FLAbilitaExport, pv.FatturaPA_IDNazione, pv.FatturaPA_Codice, pv.FatturaPA_CodRegimeFiscale, pv.FatturaPA_ProgressivoInvio,
     pv.FLCorrispettiviVentilazioneIVA, pv.TimeStampCol,
+    CASE pv.CodModelloCasse WHEN 1 THEN 'NetPos' WHEN 2 THEN 'Orange' WHEN 3 THEN 'System' WHEN 4 THEN 'Wincor UGalaxy' WHEN 5 THEN 'CavalieriDelTAU' WHEN 6 THEN 'IlConto'
+        WHEN 7 THEN 'SystemSQLite' WHEN 997 THEN 'TPPosWS' WHEN 998 THEN 'TPTouch' WHEN 999 THEN 'TPVariazioni' ELSE '' END AS DescrModelloCasse,
+    CASE pv.CodModelloBilance WHEN 0 THEN 'Nessuno' WHEN 1 THEN 'Mettler WinShop' WHEN 2 THEN 'Omega' WHEN 3 THEN 'Bizerba WinSWGX' WHEN 4 THEN 'Zenith' ELSE '' END AS DescrModelloBilance,
     cp.Descrizione AS DescrClusterPrezzi, ns.Sigla AS SiglaNazioneSede, nf.Sigla AS FatturaPA_SiglaNazione
 FROM PuntoVendita pv LEFT JOIN ClusterPrezzi cp ON cp.IDClusterPrezzi = pv.IDClusterPrezzi
     LEFT JOIN Nazione ns ON ns.IDNazione = pv.IDNazioneSede LEFT JOIN Nazione nf ON nf.IDNazione = pv.FatturaPA_IDNazione
@@ -1170,7 +1173,10 @@ CREATE VIEW viewEtichetta_Layout AS
 SELECT l.*, CASE WHEN l.CodTipo < 10 THEN 'Cartacea' ELSE 'Elettronica' END AS DescrTipo FROM Etichetta_Layout l
 GO
 CREATE VIEW viewRegistratoreCassa AS
-SELECT rc.*, pv.Codice AS CodPV, pv.Descrizione AS DescrPV FROM RegistratoreCassa rc LEFT JOIN PuntoVendita pv ON pv.IDPV = rc.IDPV
+SELECT rc.*, pv.Codice AS CodPV, pv.Descrizione AS DescrPV, ISNULL(pv.IDClusterPrezzi, -1) AS IDClusterPrezzi,
+    CASE rc.CodModelloPrinter WHEN 0 THEN 'Nessuno' WHEN 1 THEN 'DitronZip' WHEN 2 THEN 'CustomTike' WHEN 3 THEN 'RCH MultiDrive' WHEN 4 THEN 'FASY XONXOF'
+        WHEN 5 THEN 'CustomSE' WHEN 9999 THEN 'Virtuale' ELSE '' END AS DescrModelloPrinter
+FROM RegistratoreCassa rc LEFT JOIN PuntoVendita pv ON pv.IDPV = rc.IDPV
 GO
 CREATE VIEW viewRegistratoreCassa_Operatore AS
 SELECT o.*, pv.Codice AS CodPV, pv.Descrizione AS DescrPV FROM RegistratoreCassa_Operatore o LEFT JOIN PuntoVendita pv ON pv.IDPV = o.IDPV
@@ -1216,6 +1222,7 @@ SELECT r.*, pv.Codice AS CodPV, pv.Descrizione AS DescrPV FROM RepartoProduzione
 GO
 CREATE VIEW viewComponenteDistintaBase AS
 SELECT c.*, CASE c.CodTipo WHEN 1 THEN 'Materia prima' WHEN 2 THEN 'Costo di produzione' ELSE '' END AS DescrTipo,
+    CASE c.CodTipoUtilizzo WHEN 1 THEN 'Corpo' WHEN 2 THEN 'Misura Peso' WHEN 3 THEN 'Misura Lunghezza' WHEN 4 THEN 'Misura Volume' ELSE '' END AS DescrTipoUtilizzo,
     CASE WHEN EXISTS (SELECT 1 FROM ComponenteMagazzinoProduzione_DiffInv d WHERE d.IDCompDistintaBase = c.IDCompDistintaBase) THEN 1 ELSE 0 END AS FLUtilizzato
 FROM ComponenteDistintaBase c
 GO
@@ -1643,7 +1650,7 @@ BEGIN
 END
 GO
 CREATE PROCEDURE uspInsPuntoVendita
-    @IDClusterPrezzi INT, @Codice NVARCHAR(20), @CodChiusuraSettimanale INT, @RagioneSociale1 NVARCHAR(100), @IndirizzoSede NVARCHAR(100), @CAPSede NVARCHAR(10), @CittaSede NVARCHAR(100), @ProvinciaSede NVARCHAR(5), @IDNazioneSede INT, @PartitaIVA NVARCHAR(20), @CodiceFiscale NVARCHAR(20), @CAPAttivita NVARCHAR(10), @IndirizzoAttivita NVARCHAR(100), @ProvinciaAttivita NVARCHAR(5), @CittaAttivita NVARCHAR(100), @IDNazioneAttivita INT, @Descrizione NVARCHAR(100), @TPVariazioniCodVersione INT, @CodModelloCasse SMALLINT, @CodModelloBilance SMALLINT, @CodModelloEtichette SMALLINT, @IndirizzoEMail NVARCHAR(255), @FLMagEsterno BIT, @FLDeposito BIT, @ECommDataInvioVariazioni DATETIME, @ECommDataRicezioneOrdini DATETIME, @FatturaPA_FLAbilitaExport NVARCHAR(100), @FatturaPA_IDNazione INT, @FatturaPA_Codice NVARCHAR(7), @FatturaPA_CodRegimeFiscale INT,
+    @IDClusterPrezzi INT, @Codice NVARCHAR(20), @CodChiusuraSettimanale INT, @RagioneSociale1 NVARCHAR(100), @IndirizzoSede NVARCHAR(100), @CAPSede NVARCHAR(10), @CittaSede NVARCHAR(100), @ProvinciaSede NVARCHAR(5), @IDNazioneSede INT, @PartitaIVA NVARCHAR(20), @CodiceFiscale NVARCHAR(20), @CAPAttivita NVARCHAR(10), @IndirizzoAttivita NVARCHAR(100), @ProvinciaAttivita NVARCHAR(5), @CittaAttivita NVARCHAR(100), @IDNazioneAttivita INT, @Descrizione NVARCHAR(100), @TPVariazioniCodVersione INT, @CodModelloCasse SMALLINT, @CodModelloBilance SMALLINT, @CodModelloEtichette SMALLINT, @IndirizzoEMail NVARCHAR(255), @FLMagEsterno BIT, @FLDeposito BIT, @ECommDataInvioVariazioni DATETIME, @ECommDataRicezioneOrdini DATETIME, @FatturaPA_FLAbilitaExport BIT, @FatturaPA_IDNazione INT, @FatturaPA_Codice NVARCHAR(7), @FatturaPA_CodRegimeFiscale INT,
     @TimeStampCol BINARY(8) OUTPUT, @IDPV INT OUTPUT
 AS
 BEGIN
@@ -1653,7 +1660,7 @@ BEGIN
 END
 GO
 CREATE PROCEDURE uspUpdPuntoVendita
-    @IDPV INT, @IDClusterPrezzi INT, @Codice NVARCHAR(20), @CodChiusuraSettimanale INT, @RagioneSociale1 NVARCHAR(100), @IndirizzoSede NVARCHAR(100), @CAPSede NVARCHAR(10), @CittaSede NVARCHAR(100), @ProvinciaSede NVARCHAR(5), @IDNazioneSede INT, @PartitaIVA NVARCHAR(20), @CodiceFiscale NVARCHAR(20), @CAPAttivita NVARCHAR(10), @IndirizzoAttivita NVARCHAR(100), @ProvinciaAttivita NVARCHAR(5), @CittaAttivita NVARCHAR(100), @IDNazioneAttivita INT, @Descrizione NVARCHAR(100), @TPVariazioniCodVersione INT, @CodModelloCasse SMALLINT, @CodModelloBilance SMALLINT, @CodModelloEtichette SMALLINT, @IndirizzoEMail NVARCHAR(255), @FLMagEsterno BIT, @FLDeposito BIT, @ECommDataInvioVariazioni DATETIME, @ECommDataRicezioneOrdini DATETIME, @FatturaPA_FLAbilitaExport NVARCHAR(100), @FatturaPA_IDNazione INT, @FatturaPA_Codice NVARCHAR(7), @FatturaPA_CodRegimeFiscale INT,
+    @IDPV INT, @IDClusterPrezzi INT, @Codice NVARCHAR(20), @CodChiusuraSettimanale INT, @RagioneSociale1 NVARCHAR(100), @IndirizzoSede NVARCHAR(100), @CAPSede NVARCHAR(10), @CittaSede NVARCHAR(100), @ProvinciaSede NVARCHAR(5), @IDNazioneSede INT, @PartitaIVA NVARCHAR(20), @CodiceFiscale NVARCHAR(20), @CAPAttivita NVARCHAR(10), @IndirizzoAttivita NVARCHAR(100), @ProvinciaAttivita NVARCHAR(5), @CittaAttivita NVARCHAR(100), @IDNazioneAttivita INT, @Descrizione NVARCHAR(100), @TPVariazioniCodVersione INT, @CodModelloCasse SMALLINT, @CodModelloBilance SMALLINT, @CodModelloEtichette SMALLINT, @IndirizzoEMail NVARCHAR(255), @FLMagEsterno BIT, @FLDeposito BIT, @ECommDataInvioVariazioni DATETIME, @ECommDataRicezioneOrdini DATETIME, @FatturaPA_FLAbilitaExport BIT, @FatturaPA_IDNazione INT, @FatturaPA_Codice NVARCHAR(7), @FatturaPA_CodRegimeFiscale INT,
     @OriginalTimeStampCol BINARY(8), @TimeStampCol BINARY(8) OUTPUT
 AS
 BEGIN
@@ -1727,7 +1734,7 @@ BEGIN
 END
 GO
 CREATE PROCEDURE uspInsRegistratoreCassa
-    @IDPV INT, @Codice NVARCHAR(20), @Descrizione NVARCHAR(100), @CodModelloPrinter INT, @CodSottoModelloPrinter SMALLINT, @FP_ComPort NVARCHAR(20), @FP_BaudRate INT, @FP_DataBits TINYINT, @FP_Parity TINYINT, @FP_StopBits TINYINT, @FP_NumTransOnStart NVARCHAR(100), @TPTouch_PathCartellaDati NVARCHAR(260), @TPTouch_RemoteCmdAddress NVARCHAR(100), @TPTouch_RemoteCmdPort INT,
+    @IDPV INT, @Codice NVARCHAR(20), @Descrizione NVARCHAR(100), @CodModelloPrinter INT, @CodSottoModelloPrinter SMALLINT, @FP_ComPort NVARCHAR(20), @FP_BaudRate INT, @FP_DataBits TINYINT, @FP_Parity TINYINT, @FP_StopBits TINYINT, @FP_NumTransOnStart BIT, @TPTouch_PathCartellaDati NVARCHAR(260), @TPTouch_RemoteCmdAddress NVARCHAR(100), @TPTouch_RemoteCmdPort INT,
     @TimeStampCol BINARY(8) OUTPUT, @IDRegCassa INT OUTPUT
 AS
 BEGIN
@@ -1737,7 +1744,7 @@ BEGIN
 END
 GO
 CREATE PROCEDURE uspUpdRegistratoreCassa
-    @IDRegCassa INT, @IDPV INT, @Codice NVARCHAR(20), @Descrizione NVARCHAR(100), @CodModelloPrinter INT, @CodSottoModelloPrinter SMALLINT, @FP_ComPort NVARCHAR(20), @FP_BaudRate INT, @FP_DataBits TINYINT, @FP_Parity TINYINT, @FP_StopBits TINYINT, @FP_NumTransOnStart NVARCHAR(100), @TPTouch_PathCartellaDati NVARCHAR(260), @TPTouch_RemoteCmdAddress NVARCHAR(100), @TPTouch_RemoteCmdPort INT,
+    @IDRegCassa INT, @IDPV INT, @Codice NVARCHAR(20), @Descrizione NVARCHAR(100), @CodModelloPrinter INT, @CodSottoModelloPrinter SMALLINT, @FP_ComPort NVARCHAR(20), @FP_BaudRate INT, @FP_DataBits TINYINT, @FP_Parity TINYINT, @FP_StopBits TINYINT, @FP_NumTransOnStart BIT, @TPTouch_PathCartellaDati NVARCHAR(260), @TPTouch_RemoteCmdAddress NVARCHAR(100), @TPTouch_RemoteCmdPort INT,
     @OriginalTimeStampCol BINARY(8), @TimeStampCol BINARY(8) OUTPUT
 AS
 BEGIN

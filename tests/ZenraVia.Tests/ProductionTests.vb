@@ -150,7 +150,8 @@ Public Class ProductionTests
             Read = Comp.GetItem(Item.ID)
             Read.Descrizione = "Farina 00"
             Comp.UpdItem(Read)
-            Assert.Equal("Farina 00", CStr(Comp.ItemList(Nothing, "Codice = 'FAR'").Rows(0)("Descrizione")))
+            Dim Listed = Comp.ItemList(Nothing, "Codice = 'FAR'").Rows(0)
+            Assert.Equal(("Farina 00", "Misura Peso"), (CStr(Listed("Descrizione")), CStr(Listed("DescrTipoUtilizzo"))))
             Comp.DelItem(Read)
             Assert.Equal(-1, Comp.GetItem(Item.ID).ID)
         End Using

@@ -35,7 +35,8 @@ Public Class StoresTests
             Assert.Equal((Cp.ID, TPCommon.DateFunction.WeekDays.Lunedi, PuntiVendita.CodModelloCasse.TPTouch, "IT"),
                          (Read.IDClusterPrezzi, Read.CodChiusuraSettimanale, Read.CodModelloCasse, Read.SiglaNazioneSede))
             Assert.Equal((#1/1/1900#, #12/31/2050#), (Read.DataAttivazione, Read.DataDisattivazione))
-            Assert.Equal("Listino negozi", CStr(Pv.ItemList(Nothing, "IDPV = " & Item.ID).Rows(0)("DescrClusterPrezzi")))
+            Dim Listed = Pv.ItemList(Nothing, "IDPV = " & Item.ID).Rows(0)
+            Assert.Equal(("Listino negozi", "TPTouch", "Nessuno"), (CStr(Listed("DescrClusterPrezzi")), CStr(Listed("DescrModelloCasse")), CStr(Listed("DescrModelloBilance"))))
             Assert.Equal(Cp.ID, Pv.GetClusterID(Item.ID))
             Assert.Equal(-1, Pv.GetClusterID(-5))
             Assert.Equal(Item.ID, Pv.GetItemID("01234567897", Nothing))
@@ -190,10 +191,13 @@ Public Class StoresTests
     Public Sub RegistratoriCassa_MaintainByStoreCode()
         Using Pv As New PuntiVendita(Db.DBParams), Reg As New RegistratoriCassa(Db.DBParams)
             Dim Store = NewStore(Pv, "PVR")
+            Store.IDClusterPrezzi = 7
+            Pv.UpdItem(Store)
             Dim ID = Reg.GetItemID("01", "PVR", True)
             Dim Read = Reg.GetItem("01", "PVR")
-            Assert.Equal((ID, Store.ID, "Cassa 01", RegistratoriCassa.ModelloPrinter.DitronZip, -1), (Read.ID, Read.IDPV, Read.Descrizione, Read.CodModelloPrinter, Read.IDClusterPrezzi))
-            Assert.Equal("Negozio PVR", CStr(Reg.ItemList(Nothing, "IDRegCassa = " & ID).Rows(0)("DescrPV")))
+            Assert.Equal((ID, Store.ID, "Cassa 01", RegistratoriCassa.ModelloPrinter.DitronZip, Pv.GetClusterID(Store.ID)), (Read.ID, Read.IDPV, Read.Descrizione, Read.CodModelloPrinter, Read.IDClusterPrezzi))
+            Dim Listed = Reg.ItemList(Nothing, "IDRegCassa = " & ID).Rows(0)
+            Assert.Equal(("Negozio PVR", "DitronZip"), (CStr(Listed("DescrPV")), CStr(Listed("DescrModelloPrinter"))))
 
             Read.FP_ComPort = "COM3" : Read.FP_BaudRate = 9600 : Read.CodModelloPrinter = RegistratoriCassa.ModelloPrinter.Virtuale
             Reg.UpdItem(Read)
