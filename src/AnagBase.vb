@@ -67,7 +67,7 @@ Public MustInherit Class AnagBase
     Public Function GetItemCode(ByVal ID As Integer) As String
         Dim SQLQuery As String = String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = {3}", _CodeField, _TableName, _IDField, ID)
         Dim MSDB As New MSSqlServer
-        Return MSDB.ExecuteScalar(SQLQuery, _DBConn).ToString.Trim
+        Return Convert.ToString(MSDB.ExecuteScalar(SQLQuery, _DBConn)).Trim
     End Function
 
 #Region "IDisposable Support"

@@ -251,7 +251,7 @@ Public Class Categorie
         If GetItemID = -1 AndAlso MakeItem Then
             Dim Item As Categoria
             Item.SetDefault()
-            Item.Codice = Codice.ToString
+            Item.Codice = Codice.Trim
             ' IsNullOrEmpty, not IsNullOrWhiteSpace: a description of only spaces is kept as
             ' given.
             If String.IsNullOrEmpty(Descrizione) Then
@@ -366,7 +366,7 @@ Public Class Categorie
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

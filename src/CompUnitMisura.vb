@@ -145,7 +145,7 @@ Public Class RepartiStatPV
             tmpInfo.SetDefault()
 
             tmpInfo.IDPV = IDPV
-            tmpInfo.Codice = Codice.ToString
+            tmpInfo.Codice = If(Codice, String.Empty)
             tmpInfo.Descrizione = "Reparto " & Codice
 
             AddItem(tmpInfo)
@@ -203,7 +203,7 @@ Public Class RepartiStatPV
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing
@@ -294,7 +294,7 @@ Public Class Provenienze
             Dim tmpInfo As New Provenienza
             tmpInfo.SetDefault()
 
-            tmpInfo.Codice = Codice.ToString
+            tmpInfo.Codice = Codice.Trim
             tmpInfo.Descrizione = "Provenienza " & Codice
 
             AddItem(tmpInfo)
@@ -405,7 +405,7 @@ Public Class Provenienze
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing
@@ -503,7 +503,7 @@ Public Class ComponentiDistintaBase
 
         Dim SQLQuery As String = String.Format("SELECT TOP 1 Codice FROM ComponenteDistintaBase WHERE IDCompDistintaBase = {0}", IDCompDistintaBase)
         Dim objMSSQLServer As New MSSqlServer
-        Dim res As String = objMSSQLServer.ExecuteScalar(SQLQuery, _DBConn).ToString.Trim
+        Dim res As String = Convert.ToString(objMSSQLServer.ExecuteScalar(SQLQuery, _DBConn)).Trim
 
         Return res
 
@@ -528,6 +528,7 @@ Public Class ComponentiDistintaBase
             recCompent.TimeStamp = dtrCompent.Item(TableField_TimeStampCol)
             'LOOKUP
             recCompent.DescrTipo = dtrCompent.Item(TableField_DescrTipo).ToString
+            recCompent.DescrTipoUtilizzo = dtrCompent.Item(TableField_DescrTipoUtilizzo).ToString
         End If
         dtrCompent.Close()
 
@@ -623,7 +624,7 @@ Public Class ComponentiDistintaBase
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing
@@ -711,7 +712,7 @@ Public Class AssortimentoComponentiMagazzinoProduzione
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

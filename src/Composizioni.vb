@@ -82,7 +82,7 @@ Public Class Composizioni
             If ItemID = -1 AndAlso MakeItem Then
                 Dim NewItem As New Composizione
                 NewItem.SetDefault()
-                NewItem.Codice = Codice.ToString
+                NewItem.Codice = Codice.Trim
                 ' Code A1 gives the description "Composizione A1".
                 NewItem.Descrizione = "Composizione " & Codice
                 ' The new item is added without CheckItem. ByRef fills NewItem.ID, which is
@@ -254,10 +254,10 @@ Public Class Composizioni
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
-                    ' After an open connection is disposed, _DBConn is Nothing, so no other
+                    ' After the connection is disposed, _DBConn is Nothing, so no other
                     ' method may be called on this instance.
                     _DBConn = Nothing
                 End If

@@ -58,14 +58,14 @@ Public Class FornitoreDepositi
     ''' <summary>
     ''' Controlla se il codice è unico
     ''' </summary>
-    Private Function CheckUniqueItemCod(ByVal Codice As String, ByVal ItemID As Integer) As Boolean
+    Private Function CheckUniqueItemCod(ByVal IDFornitore As Integer, ByVal Codice As String, ByVal ItemID As Integer) As Boolean
 
         Dim cmdText As String
 
         If ItemID = -1 Then
-            cmdText = String.Format("SELECT COUNT(*) FROM {0} WHERE Codice = '{1}'", TableName, Codice.Trim.Replace("'", "''"))
+            cmdText = String.Format("SELECT COUNT(*) FROM {0} WHERE IDFornitore = {1} AND Codice = '{2}'", TableName, IDFornitore, Codice.Trim.Replace("'", "''"))
         Else
-            cmdText = String.Format("SELECT COUNT(*) FROM {0} WHERE IDDepositoForn <> {1} AND Codice = '{2}'", TableName, ItemID, Codice.Trim.Replace("'", "''"))
+            cmdText = String.Format("SELECT COUNT(*) FROM {0} WHERE IDFornitore = {1} AND IDDepositoForn <> {2} AND Codice = '{3}'", TableName, IDFornitore, ItemID, Codice.Trim.Replace("'", "''"))
         End If
 
         ' Creo il gestore del database
@@ -101,7 +101,7 @@ Public Class FornitoreDepositi
             newItem.SetDefault()
 
             newItem.IDFornitore = IDFornitore
-            newItem.Codice = Codice.ToString
+            newItem.Codice = If(Codice, String.Empty)
             newItem.Descrizione = "Deposito " & Codice
             AddItem(newItem)
 
@@ -331,7 +331,7 @@ Public Class FornitoreDepositi
 
 
         ' Controllo se il codice è univoco
-        If Not CheckUniqueItemCod(Item.Codice, Item.ID) Then
+        If Not CheckUniqueItemCod(Item.IDFornitore, Item.Codice, Item.ID) Then
             Return CheckItemResult.CodiceNonUnivoco
         End If
 
@@ -363,7 +363,7 @@ Public Class FornitoreDepositi
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

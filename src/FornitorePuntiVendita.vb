@@ -494,11 +494,9 @@ Public Class FornitorePuntiVendita
         If Not Me.disposedValue Then
             If disposing Then
                 If _DBConn IsNot Nothing Then
-                    If _DBConn.State = ConnectionState.Open Then
-                        _DBConn.Close()
-                        _DBConn.Dispose()
-                        _DBConn = Nothing
-                    End If
+                    _DBConn.Close()
+                    _DBConn.Dispose()
+                    _DBConn = Nothing
                 End If
 
             End If

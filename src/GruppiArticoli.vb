@@ -94,7 +94,7 @@ Public Class GruppiArticoli
 
             Dim newItem As New GruppoArticoli
             newItem.SetDefault()
-            newItem.Codice = Codice.ToString
+            newItem.Codice = Codice.Trim
             newItem.Descrizione = "Gruppo Articoli " & Codice
             AddItem(newItem)
 
@@ -286,7 +286,7 @@ Public Class GruppiArticoli
 
         ' Creo il gestore del database
         Dim DBMng As New TPSqlServer.MSSqlServer
-        GetItemCode = DBMng.ExecuteScalar(cmdText, _DBConn).ToString.Trim
+        GetItemCode = Convert.ToString(DBMng.ExecuteScalar(cmdText, _DBConn)).Trim
 
     End Function
 
@@ -309,7 +309,7 @@ Public Class GruppiArticoli
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -287,10 +287,10 @@ Public Class HoReCaCentriPreparazione
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
-                    ' After an open connection is disposed, _DBConn is Nothing, so no other
+                    ' After the connection is disposed, _DBConn is Nothing, so no other
                     ' method may be called on this instance.
                     _DBConn = Nothing
                 End If

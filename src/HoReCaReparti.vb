@@ -158,7 +158,7 @@ Public Class HoReCaReparti
             ItemReparto.SetDefault()
 
             ItemReparto.IDPV = IDPV
-            ItemReparto.Codice = Codice.ToString
+            ItemReparto.Codice = If(Codice, String.Empty)
             If String.IsNullOrEmpty(Descrizione) Then
                 ItemReparto.Descrizione = "Reparto " & Codice
             Else
@@ -201,7 +201,7 @@ Public Class HoReCaReparti
 
             ItemReparto.IDPV = IDPV
 
-            ItemReparto.Descrizione = Descrizione
+            ItemReparto.Descrizione = Descrizione.Trim
             ItemReparto.IDAliquotaIVAMescita = IDAliquotaIVAMescita
             ItemReparto.IDAliquotaIVAVendita = IDAliquotaIVAVendita
 
@@ -398,7 +398,7 @@ Public Class HoReCaReparti
             If disposing Then
                 ' The connection is closed and released only if still open; disposedValue is set
                 ' either way, so later calls do nothing.
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -181,51 +181,54 @@ Public Class ImpExcelTestate
 
         ' When no row matches, the defaults are returned with ID = -1, so callers can test ID to
         ' tell "not found" apart.
-        If rdr.Read Then
-            r.ID = CInt(rdr(TableField_ID))
-            ' CodTipo is stored as a small integer. CType to the enum does not reject values
-            ' outside 0–2.
-            r.CodTipo = CType(CShort(rdr(TableField_CodTipo)), ImpExcelAnagInfo.TipoAnag)
-            r.Descrizione = rdr(CaptionField_Descrizione).ToString
-            r.FullFileName = rdr(TableField_FullFileName).ToString
-            r.OffSetRighe = CShort(rdr(TableField_OffSetRighe))
-            r.NomeFoglio = rdr(TableField_NomeFoglio).ToString
-            r.IDClusterPrezzi = CInt(rdr(TableField_IDClusterPrezzi))
-            r.IDFornitore = CInt(rdr(TableField_IDFornitore))
-            r.IDReparto = CInt(rdr(TableField_IDReparto))
-            r.IDCategoria = CInt(rdr(TableField_IDCategoria))
-            r.IDClasse = CInt(rdr(TableField_IDClasse))
-            r.IDAliquotaIVA = CInt(rdr(TableField_IDAliquotaIVA))
-            r.IDUnitaMisuraAcq = CInt(rdr(TableField_IDUnitaMisuraAcq))
-            ' The FL columns are read with CBool; AddItem and UpdItem write them as 1/0.
-            r.SelFile = CBool(rdr(TableField_FLSelFile))
-            r.RigaTestata = CBool(rdr(TableField_FLRigaTestata))
-            r.AzzeraOrdinabilita = CBool(rdr(TableField_FLAzzeraOrdinabilita))
-            r.ChiediDateValidita = CBool(rdr(TableField_FLChiediDateValidita))
-            r.ImportaDescArtForn = CBool(rdr(TableField_FLImportaDescArtForn))
-            r.UsaPrimoFoglio = CBool(rdr(TableField_FLUsaPrimoFoglio))
-            r.UsaDescrArtForn = CBool(rdr(TableField_FLUsaDescrArtForn))
-            r.UsaUnitaMisuraConf = CBool(rdr(TableField_FLUsaUnitaMisuraConf))
-            r.UsaUnitaMisuraAcq = CBool(rdr(TableField_FLUsaUnitaMisuraAcq))
-            r.UsaAlberoMerceologico = CBool(rdr(TableField_FLUsaAlberoMerceologico))
-            r.UsaPrezzoVendConsigliato = CBool(rdr(TableField_FLUsaPrezzoVendConsigliato))
-            r.SpostaCodiciCassa = CBool(rdr(TableField_FLSpostaCodiciCassa))
-            r.SpostaCodiciArtForn = CBool(rdr(TableField_FLSpostaCodiciArtForn))
-            ' The column must fit a Byte (0–255), or CByte throws.
-            r.DecArrotondamento = CByte(rdr(TableField_DecArrotondamento))
-            r.Nota = rdr(TableField_Nota).ToString
-            r.TimeStamp = rdr(TableField_TimeStampCol)
+        Try
+            If rdr.Read Then
+                r.ID = CInt(rdr(TableField_ID))
+                ' CodTipo is stored as a small integer. CType to the enum does not reject values
+                ' outside 0–2.
+                r.CodTipo = CType(CShort(rdr(TableField_CodTipo)), ImpExcelAnagInfo.TipoAnag)
+                r.Descrizione = rdr(CaptionField_Descrizione).ToString
+                r.FullFileName = rdr(TableField_FullFileName).ToString
+                r.OffSetRighe = CShort(rdr(TableField_OffSetRighe))
+                r.NomeFoglio = rdr(TableField_NomeFoglio).ToString
+                r.IDClusterPrezzi = CInt(rdr(TableField_IDClusterPrezzi))
+                r.IDFornitore = CInt(rdr(TableField_IDFornitore))
+                r.IDReparto = CInt(rdr(TableField_IDReparto))
+                r.IDCategoria = CInt(rdr(TableField_IDCategoria))
+                r.IDClasse = CInt(rdr(TableField_IDClasse))
+                r.IDAliquotaIVA = CInt(rdr(TableField_IDAliquotaIVA))
+                r.IDUnitaMisuraAcq = CInt(rdr(TableField_IDUnitaMisuraAcq))
+                ' The FL columns are read with CBool; AddItem and UpdItem write them as 1/0.
+                r.SelFile = CBool(rdr(TableField_FLSelFile))
+                r.RigaTestata = CBool(rdr(TableField_FLRigaTestata))
+                r.AzzeraOrdinabilita = CBool(rdr(TableField_FLAzzeraOrdinabilita))
+                r.ChiediDateValidita = CBool(rdr(TableField_FLChiediDateValidita))
+                r.ImportaDescArtForn = CBool(rdr(TableField_FLImportaDescArtForn))
+                r.UsaPrimoFoglio = CBool(rdr(TableField_FLUsaPrimoFoglio))
+                r.UsaDescrArtForn = CBool(rdr(TableField_FLUsaDescrArtForn))
+                r.UsaUnitaMisuraConf = CBool(rdr(TableField_FLUsaUnitaMisuraConf))
+                r.UsaUnitaMisuraAcq = CBool(rdr(TableField_FLUsaUnitaMisuraAcq))
+                r.UsaAlberoMerceologico = CBool(rdr(TableField_FLUsaAlberoMerceologico))
+                r.UsaPrezzoVendConsigliato = CBool(rdr(TableField_FLUsaPrezzoVendConsigliato))
+                r.SpostaCodiciCassa = CBool(rdr(TableField_FLSpostaCodiciCassa))
+                r.SpostaCodiciArtForn = CBool(rdr(TableField_FLSpostaCodiciArtForn))
+                ' The column must fit a Byte (0–255), or CByte throws.
+                r.DecArrotondamento = CByte(rdr(TableField_DecArrotondamento))
+                r.Nota = rdr(TableField_Nota).ToString
+                r.TimeStamp = rdr(TableField_TimeStampCol)
 
-            r.CodClusterPrezzi = rdr(TableField_CodClusterPrezzi).ToString
-            r.CodForn = rdr(TableField_CodForn).ToString
-            r.CodRepCassa = rdr(TableField_CodRepCassa).ToString
-            r.CodCategoria = rdr(TableField_CodCategoria).ToString
-            r.CodClasse = rdr(TableField_CodClasse).ToString
-            r.SiglaUMAcq = rdr(TableField_SiglaUMAcq).ToString
-            r.AliquotaIVA = CDec(rdr(TableField_AliquotaIVA))
-        End If
+                r.CodClusterPrezzi = rdr(TableField_CodClusterPrezzi).ToString
+                r.CodForn = rdr(TableField_CodForn).ToString
+                r.CodRepCassa = rdr(TableField_CodRepCassa).ToString
+                r.CodCategoria = rdr(TableField_CodCategoria).ToString
+                r.CodClasse = rdr(TableField_CodClasse).ToString
+                r.SiglaUMAcq = rdr(TableField_SiglaUMAcq).ToString
+                r.AliquotaIVA = CDec(rdr(TableField_AliquotaIVA))
+            End If
 
-        rdr.Close()
+        Finally
+            rdr.Close()
+        End Try
 
         Return r
 

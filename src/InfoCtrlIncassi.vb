@@ -94,20 +94,23 @@ Public Class InfoCtrlIncassi
         Dim toRet As InfoCtrlIncasso
         toRet.SetDefault()
 
-        If rd.Read() Then
-            toRet.ID = rd(TableField_ID)
-            toRet.IDPV = rd(TableField_IDPV)
-            toRet.IDRegCassa = rd(TableField_IDRegCassa)
-            toRet.Data = rd(TableField_Data)
-            toRet.Corrispettivo = rd(TableField_Corrispettivo)
-            toRet.VersamentiBanca = rd(TableField_VersamentiBanca)
-            toRet.UsciteCassa = rd(TableField_UsciteCassa)
-            toRet.InfoVerificate = rd(TableField_FLInfoVerificate)
-            toRet.LogModifiche = rd(TableField_LogModifiche).ToString()
-            toRet.Nota = rd(TableField_Nota).ToString().Trim()
-            toRet.TimeStamp = rd(TableField_TimeStampCol)
-        End If
-        rd.Close()
+        Try
+            If rd.Read() Then
+                toRet.ID = rd(TableField_ID)
+                toRet.IDPV = rd(TableField_IDPV)
+                toRet.IDRegCassa = rd(TableField_IDRegCassa)
+                toRet.Data = rd(TableField_Data)
+                toRet.Corrispettivo = rd(TableField_Corrispettivo)
+                toRet.VersamentiBanca = rd(TableField_VersamentiBanca)
+                toRet.UsciteCassa = rd(TableField_UsciteCassa)
+                toRet.InfoVerificate = rd(TableField_FLInfoVerificate)
+                toRet.LogModifiche = rd(TableField_LogModifiche).ToString()
+                toRet.Nota = rd(TableField_Nota).ToString().Trim()
+                toRet.TimeStamp = rd(TableField_TimeStampCol)
+            End If
+        Finally
+            rd.Close()
+        End Try
 
         Return toRet
     End Function

@@ -50,6 +50,7 @@ Public Class InfoCtrlIncassi_CircuitiCashless
            toRet.IDInfoCtrlIncasso = CLng(rd(TableField_IDInfoCtrlIncasso))
            toRet.IDCircuitoCassless = CInt(rd(TableField_IDCircuitoCassless))
            toRet.Importo = CDec(rd(TableField_Importo))
+           toRet.Nota = rd(TableField_Nota).ToString()
            toRet.TimeStamp = rd(TableField_TimeStampCol)
            toRet.DescrCircuitoCashless = rd(TableField_DescrCircuitoCashless).ToString()
        End If

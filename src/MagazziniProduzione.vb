@@ -53,7 +53,7 @@ Public Class MagazziniProduzione
     Public Function GetItemCode(ByVal IDMagProd As Integer) As String
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM MagazzinoProduzione WHERE IDMagProd = {0}", IDMagProd)
         Dim ms As New MSSqlServer()
-        Dim retVal As String = ms.ExecuteScalar(strSQL, _DBConn).ToString.Trim
+        Dim retVal As String = Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
 
         Return retVal
 
@@ -182,7 +182,7 @@ Public Class MagazziniProduzione
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
 

@@ -61,7 +61,7 @@ Public Class OperatoriProduzione
     Public Function GetItemCode(ByVal IDOperatoreProd As Integer) As String
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM OperatoreProduzione WHERE IDOperatoreProd = {0}", IDOperatoreProd)
         Dim ms As New MSSqlServer()
-        Dim retVal As String = ms.ExecuteScalar(strSQL, _DBConn).ToString.Trim
+        Dim retVal As String = Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
 
         Return retVal
 
@@ -192,7 +192,7 @@ Public Class OperatoriProduzione
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
 

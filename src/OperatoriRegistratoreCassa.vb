@@ -200,7 +200,7 @@ Public Class OperatoriRegistratoreCassa
             tmpItem.SetDefault()
 
             tmpItem.IDPV = IDPV
-            tmpItem.Codice = Codice.ToString
+            tmpItem.Codice = Codice.Trim
             tmpItem.Descrizione = "Operatore " & Codice
 
             AddItem(tmpItem)
@@ -216,7 +216,8 @@ Public Class OperatoriRegistratoreCassa
         ' Recupero IDPV
         Dim ms1 As New MSSqlServer
         Dim strSQL As String = String.Format("SELECT TOP 1 IDPV FROM PuntoVendita WHERE Codice = '{0}'", CodicePV.Trim.Replace("'", "''"))
-        Dim IDPV As Integer = ms1.ExecuteScalar(strSQL, _DBConn)
+        Dim IDPV As Integer = If(ms1.ExecuteScalar(strSQL, _DBConn), -1)
+        If IDPV = -1 Then Return -1
 
         Return GetItemID(Codice, IDPV, MakeItem)
     End Function
@@ -328,7 +329,7 @@ Public Class OperatoriRegistratoreCassa
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
 

@@ -194,21 +194,24 @@ Public Class PagamentiClienteFatt
         DRResult = DBManager.ExecuteReader(CommandText, _DBConn, CommandBehavior.SingleResult, 360)
         With RItem
             .SetDefault()
-            If DRResult.Read() Then
-                .ID = DRResult(TableField_ID)
-                .IDClienteFatt = DRResult(TableField_IDClienteFatt)
-                .CodTipo = CType(DRResult(TableField_CodTipo), Int16)
-                .Data = DRResult(TableField_Data)
-                .IDContoCorrente = DRResult(TableField_IDContoCorrente)
-                .NumeroAssegno = DRResult(TableField_NumeroAssegno).ToString.Trim
-                .CROBonifico = DRResult(TableField_CROBonifico).ToString.Trim
-                .DataValuta = DRResult(TableField_DataValuta)
-                .InfoAggiuntive = DRResult(TableField_InfoAggiuntive).ToString.Trim
-                .Nota = DRResult(TableField_Nota).ToString.Trim
-                .TimeStamp = DRResult(TableField_TimeStampCol)
-                .IDsScadenzePagamento = DRResult(TableField_IDsScadenzePagamento).ToString.Trim
-            End If
-            DRResult.Close()
+            Try
+                If DRResult.Read() Then
+                    .ID = DRResult(TableField_ID)
+                    .IDClienteFatt = DRResult(TableField_IDClienteFatt)
+                    .CodTipo = CType(DRResult(TableField_CodTipo), Int16)
+                    .Data = DRResult(TableField_Data)
+                    .IDContoCorrente = DRResult(TableField_IDContoCorrente)
+                    .NumeroAssegno = DRResult(TableField_NumeroAssegno).ToString.Trim
+                    .CROBonifico = DRResult(TableField_CROBonifico).ToString.Trim
+                    .DataValuta = DRResult(TableField_DataValuta)
+                    .InfoAggiuntive = DRResult(TableField_InfoAggiuntive).ToString.Trim
+                    .Nota = DRResult(TableField_Nota).ToString.Trim
+                    .TimeStamp = DRResult(TableField_TimeStampCol)
+                    .IDsScadenzePagamento = DRResult(TableField_IDsScadenzePagamento).ToString.Trim
+                End If
+            Finally
+                DRResult.Close()
+            End Try
         End With
         Return RItem
     End Function
@@ -228,7 +231,7 @@ Public Class PagamentiClienteFatt
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -90,21 +90,24 @@ Public Class PagamentiFornitore
         Dim rd As SqlDataReader = SQLDB.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
         Dim Item As New PagamentoFornitore
         Item.SetDefault()
-        If rd.Read Then
-            Item.ID = CType(rd(TableField_ID), Long)
-            Item.IDFornitore = CType(rd(TableField_IDFornitore), Integer)
-            Item.CodTipo = CType(rd(TableField_CodTipo), Short)
-            Item.Data = CType(rd("Data"), Date)
-            Item.IDContoCorrente = CType(rd(TableField_IDContoCorrente), Integer)
-            Item.NumeroAssegno = rd(TableField_NumeroAssegno).ToString()
-            Item.CROBonifico = rd(TableField_CROBonifico).ToString()
-            Item.DataValuta = CType(rd(TableField_DataValuta), Date)
-            Item.InfoAggiuntive = rd(TableField_InfoAggiuntive).ToString()
-            Item.Nota = rd("Nota").ToString()
-            Item.TimeStamp = rd(TableField_TimeStampCol)
-            Item.IDsScadenzePagamento = rd(TableField_IDsScadenzePagamento).ToString().Trim()
-        End If
-        rd.Close()
+        Try
+            If rd.Read Then
+                Item.ID = CType(rd(TableField_ID), Long)
+                Item.IDFornitore = CType(rd(TableField_IDFornitore), Integer)
+                Item.CodTipo = CType(rd(TableField_CodTipo), Short)
+                Item.Data = CType(rd("Data"), Date)
+                Item.IDContoCorrente = CType(rd(TableField_IDContoCorrente), Integer)
+                Item.NumeroAssegno = rd(TableField_NumeroAssegno).ToString()
+                Item.CROBonifico = rd(TableField_CROBonifico).ToString()
+                Item.DataValuta = CType(rd(TableField_DataValuta), Date)
+                Item.InfoAggiuntive = rd(TableField_InfoAggiuntive).ToString()
+                Item.Nota = rd("Nota").ToString()
+                Item.TimeStamp = rd(TableField_TimeStampCol)
+                Item.IDsScadenzePagamento = rd(TableField_IDsScadenzePagamento).ToString().Trim()
+            End If
+        Finally
+            rd.Close()
+        End Try
         Return Item
     End Function
 
@@ -239,7 +242,7 @@ Public Class PagamentiFornitore
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

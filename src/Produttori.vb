@@ -542,8 +542,8 @@ Public Class Produttori
     ''' </summary>
     Public Function GetItemID(Codice As String, MakeItem As Boolean) As Integer
 
-        ' The code is escaped and trimmed for the lookup, but the inserted record below stores
-        ' Codice as given.
+        ' The code is escaped and trimmed for the lookup, and the inserted record below stores
+        ' it trimmed too.
         Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = '{3}'",
                                            TableField_ID, TableName, TableField_Codice,
                                            Codice.Replace("'", "''").Trim)
@@ -559,7 +559,7 @@ Public Class Produttori
             Dim nItem As New Produttore
             nItem.SetDefault()
             ' Codice must not be Nothing: Replace above would already have thrown.
-            nItem.Codice = Codice.ToString
+            nItem.Codice = Codice.Trim
             ' The generated description satisfies the non-empty rule in CheckItem. For example,
             ' code ABC gives "Produttore ABC".
             nItem.Descrizione = "Produttore " & Codice

@@ -260,7 +260,7 @@ Public Class PuntiVendita
         Dim SPInfo As New MSSqlServer.StoredProcedureProperty("uspInsPuntoVendita", "@TimeStampCol", "@IDPV")
 
         SPInfo.ParametersName = New String() {"@IDClusterPrezzi", "@Codice", "@CodChiusuraSettimanale",
-                                              "@RagioneSociale1", "@IndirizzoSede", "@CAPSede", "@CittaSede",
+                                              "@RagioneSociale1", "@RagioneSociale2", "@IndirizzoSede", "@CAPSede", "@CittaSede",
                                               "@ProvinciaSede", "@IDNazioneSede", "@PartitaIVA",
                                               "@CodiceFiscale", "@CAPAttivita", "@IndirizzoAttivita",
                                               "@ProvinciaAttivita", "@CittaAttivita", "@IDNazioneAttivita",
@@ -270,10 +270,11 @@ Public Class PuntiVendita
                                               "@ECommDataRicezioneOrdini",
                                               "@FatturaPA_FLAbilitaExport", "@FatturaPA_IDNazione",
                                               "@FatturaPA_Codice", "@FatturaPA_CodRegimeFiscale",
+                                              "@DataAttivazione", "@DataDisattivazione", "@FLCorrispettiviVentilazioneIVA",
                                               "@TimeStampCol", "@IDPV"}
         ' Format "D" sends the enum's numeric value as text, e.g. CodModelloCasse.System
         ' becomes "3". Renumbering these enums therefore changes what is stored.
-        SPInfo.ParametersValue = New Object() {Item.IDClusterPrezzi, Item.Codice, Item.CodChiusuraSettimanale.ToString("D"), Item.RagioneSociale1,
+        SPInfo.ParametersValue = New Object() {Item.IDClusterPrezzi, Item.Codice, Item.CodChiusuraSettimanale.ToString("D"), Item.RagioneSociale1, Item.RagioneSociale2,
                                                Item.IndirizzoSede, Item.CAPSede, Item.CittaSede,
                                                Item.ProvinciaSede, Item.IDNazioneSede, Item.PartitaIVA,
                                                Item.CodiceFiscale, Item.CAP, Item.Indirizzo,
@@ -283,6 +284,7 @@ Public Class PuntiVendita
                                                Item.MagEsterno, Item.Deposito, Item.ECommDataInvioVariazioni, Item.ECommDataRicezioneOrdini,
                                                Item.FatturaPA_AbilitaExport, Item.FatturaPA_IDNazione,
                                                Item.FatturaPA_Codice, Item.FatturaPA_RegimeFiscale.ToString("D"),
+                                               Item.DataAttivazione, Item.DataDisattivazione, Item.CorrispettiviVentilazioneIVA,
                                                Nothing, -1}
 
         Dim DBMng As New MSSqlServer
@@ -295,7 +297,7 @@ Public Class PuntiVendita
         Dim SPInfo As New MSSqlServer.StoredProcedureProperty("uspUpdPuntoVendita", "@TimeStampCol", Nothing)
 
         SPInfo.ParametersName = New String() {"@IDPV", "@IDClusterPrezzi", "@Codice", "@CodChiusuraSettimanale",
-                                              "@RagioneSociale1",
+                                              "@RagioneSociale1", "@RagioneSociale2",
                                               "@IndirizzoSede", "@CAPSede", "@CittaSede", "@ProvinciaSede",
                                               "@IDNazioneSede", "@PartitaIVA",
                                               "@CodiceFiscale", "@CAPAttivita", "@IndirizzoAttivita",
@@ -305,8 +307,9 @@ Public Class PuntiVendita
                                               "@FLMagEsterno", "@FLDeposito", "@ECommDataInvioVariazioni", "@ECommDataRicezioneOrdini",
                                               "@FatturaPA_FLAbilitaExport", "@FatturaPA_IDNazione",
                                               "@FatturaPA_Codice", "@FatturaPA_CodRegimeFiscale",
+                                              "@DataAttivazione", "@DataDisattivazione", "@FLCorrispettiviVentilazioneIVA",
                                               "@OriginalTimeStampCol", "@TimeStampCol"}
-        SPInfo.ParametersValue = New Object() {Item.ID, Item.IDClusterPrezzi, Item.Codice, Item.CodChiusuraSettimanale.ToString("D"), Item.RagioneSociale1,
+        SPInfo.ParametersValue = New Object() {Item.ID, Item.IDClusterPrezzi, Item.Codice, Item.CodChiusuraSettimanale.ToString("D"), Item.RagioneSociale1, Item.RagioneSociale2,
                                                Item.IndirizzoSede, Item.CAPSede, Item.CittaSede,
                                                Item.ProvinciaSede, Item.IDNazioneSede, Item.PartitaIVA,
                                                Item.CodiceFiscale, Item.CAP, Item.Indirizzo,
@@ -317,6 +320,7 @@ Public Class PuntiVendita
                                                Item.MagEsterno, Item.Deposito, Item.ECommDataInvioVariazioni, Item.ECommDataRicezioneOrdini,
                                                Item.FatturaPA_AbilitaExport, Item.FatturaPA_IDNazione,
                                                Item.FatturaPA_Codice, Item.FatturaPA_RegimeFiscale.ToString("D"),
+                                               Item.DataAttivazione, Item.DataDisattivazione, Item.CorrispettiviVentilazioneIVA,
                                                Item.TimeStamp, Nothing}
 
         Dim DBMng As New MSSqlServer

@@ -24,11 +24,12 @@ Public Class PuntoVenditaCalendario
     Public Const TableField_Anno As String = "Anno"
     Public Const TableField_Giorno As String = "Giorno"
 
-    Public Function CheckImportedDC(ByVal Data As DateTime) As Boolean
+    Public Function CheckImportedDC(ByVal IDPV As Integer, ByVal Data As DateTime) As Boolean
         ' The yyyyMMdd literal is read the same by SQL Server under any language setting. The time
         ' part of Data is ignored.
-        Dim SQLQuery As String = String.Format("SELECT {0} FROM {1} WHERE {2} = '{3:yyyyMMdd}'",
+        Dim SQLQuery As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = '{5:yyyyMMdd}'",
                                                TableField_FLDCImportato, TableName,
+                                               TableField_IDPV, IDPV,
                                                TableField_Data, Data)
         Dim sqlDB As New TPSqlServer.MSSqlServer()
         Dim RetObj As Object = sqlDB.ExecuteScalar(SQLQuery, _DBConn)
@@ -134,7 +135,7 @@ Public Class PuntoVenditaCalendario
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -246,7 +246,7 @@ Public Class RegistratoriCassaEOD
         ' This flag makes a second Dispose call a no-op.
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -131,19 +131,22 @@ Public Class RepartiCassa
         Item = New RepartoCassa
         Item.SetDefault()
 
-        If SQLReader.Read Then
-            Item.ID = SQLReader(TableField_ID)
-            Item.Codice = SQLReader(TableField_Codice).ToString
-            Item.Descrizione = SQLReader(TableField_Descrizione).ToString
-            Item.AliquotaIVA = SQLReader(TableField_AliquotaIVA)
-            Item.PercMargine = SQLReader(TableField_PercMargine)
-            Item.IsTabacchi = SQLReader(TableField_FLTabacchi)
-            Item.IDBancoBilancia = SQLReader(TableField_IDBancoBilancia)
-            Item.TimeStamp = SQLReader(TableField_TimeStampCol)
-        End If
+        Try
+            If SQLReader.Read Then
+                Item.ID = SQLReader(TableField_ID)
+                Item.Codice = SQLReader(TableField_Codice).ToString
+                Item.Descrizione = SQLReader(TableField_Descrizione).ToString
+                Item.AliquotaIVA = SQLReader(TableField_AliquotaIVA)
+                Item.PercMargine = SQLReader(TableField_PercMargine)
+                Item.IsTabacchi = SQLReader(TableField_FLTabacchi)
+                Item.IDBancoBilancia = SQLReader(TableField_IDBancoBilancia)
+                Item.TimeStamp = SQLReader(TableField_TimeStampCol)
+            End If
 
 
-        SQLReader.Close()
+        Finally
+            SQLReader.Close()
+        End Try
 
         Return Item
     End Function
@@ -332,7 +335,7 @@ Public Class RepartiCassa
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -48,7 +48,7 @@ Public Class RepartiProduzione
 
         SQLSelect = String.Format("SELECT TOP 1 Codice FROM RepartoProduzione WHERE IDRepProd = {0}", IDRepProd)
         Dim db As MSSqlServer = New MSSqlServer
-        ItemCode = db.ExecuteScalar(SQLSelect, _DBConn).ToString.Trim
+        ItemCode = Convert.ToString(db.ExecuteScalar(SQLSelect, _DBConn)).Trim
 
         Return ItemCode
     End Function
@@ -179,7 +179,7 @@ Public Class RepartiProduzione
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

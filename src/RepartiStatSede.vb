@@ -117,7 +117,7 @@ Public Class RepartiStatSede
         If toRet = -1 AndAlso MakeItem Then
             Dim Item As RepartoStatSede
             Item.SetDefault()
-            Item.Codice = Codice.ToString()
+            Item.Codice = If(Codice, String.Empty)
             Item.Descrizione = "Reparto " & Codice
             AddItem(Item)
             toRet = Item.ID
@@ -170,7 +170,7 @@ Public Class RepartiStatSede
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -56,9 +56,9 @@ Public Class ScadenzarioPagamentiClientiFatt
 
 
     Public Function GetPageCount(MaxPageRows As Integer, Optional Filter As String = Nothing) As Integer
-        Dim SQLQuery As String = "WITH tmp AS (SELECT IDSchemaPagClienteFattRata, IDClienteFatt, Data, DescrTipoPagamento FROM " & viewName
+        Dim SQLQuery As String = "WITH tmp AS (SELECT IDClienteFatt, Data FROM " & viewName
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLQuery &= String.Format(" WHERE {0}", Filter)
-        SQLQuery &= " GROUP BY IDSchemaPagClienteFattRata, IDClienteFatt, Data, DescrTipoPagamento) SELECT COUNT(*) FROM tmp"
+        SQLQuery &= " GROUP BY IDClienteFatt, Data) SELECT COUNT(*) FROM tmp"
         TP.Log.WriteLog(TP.Log.LevelType.L0_DEBUG, TP.Log.LoggerType.TEXT_FILE, "ScadenzarioPagamentiClienteFatt.GetPageCount: '" & SQLQuery & "'", Nothing, Nothing)
 
         Dim SQLDB As New TPDB
@@ -149,7 +149,7 @@ Public Class ScadenzarioPagamentiClientiFatt
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

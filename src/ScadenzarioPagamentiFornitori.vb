@@ -112,9 +112,9 @@ Public Class ScadenzarioPagamentiFornitori
         Dim RowCount As Integer
         Dim PageCount As Integer
 
-        SQLString = "WITH tmp AS (SELECT IDSchemaPagFornRata, IDFornitore, Data, DescrTipoPagamento FROM viewFornitore_ScadenzarioPagamenti"
+        SQLString = "WITH tmp AS (SELECT IDFornitore, Data FROM viewFornitore_ScadenzarioPagamenti"
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLString &= " WHERE " & Filter
-        SQLString &= " GROUP BY IDSchemaPagFornRata, IDFornitore, Data, DescrTipoPagamento) SELECT COUNT(*) FROM tmp"
+        SQLString &= " GROUP BY IDFornitore, Data) SELECT COUNT(*) FROM tmp"
 
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Application, ("ScadenzarioPagamentiFornitori.GetPageCount: '" & SQLString & "'"))
 
@@ -183,7 +183,7 @@ Public Class ScadenzarioPagamentiFornitori
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

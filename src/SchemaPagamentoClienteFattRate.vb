@@ -70,19 +70,22 @@ Public Class SchemaPagamentoClienteFattRate
 
         Scp = New SchemaPagamentoClienteFattRata
         Scp.SetDefault()
-        If reader.Read() Then
-            Scp.ID = reader(TableField_ID)
-            Scp.IDSchemaPagClienteFatt = reader(TableField_IDSchemaPagClienteFatt)
-            Scp.Giorni = reader(TableField_Giorni)
-            Scp.Percentuale = reader(TableField_Percentuale)
-            Scp.FineMese = reader(TableField_FLFineMese)
-            Scp.CostoAggVal = reader(TableField_CostoAggVal)
-            Scp.CostoAggPerc = reader(TableField_CostoAggPerc)
-            Scp.TimeStamp = reader(TableField_TimeStampCol)
-        End If
-        ' The single connection is shared by every call, and an open reader keeps other
-        ' commands off it unless the connection allows multiple active result sets.
-        reader.Close()
+        Try
+            If reader.Read() Then
+                Scp.ID = reader(TableField_ID)
+                Scp.IDSchemaPagClienteFatt = reader(TableField_IDSchemaPagClienteFatt)
+                Scp.Giorni = reader(TableField_Giorni)
+                Scp.Percentuale = reader(TableField_Percentuale)
+                Scp.FineMese = reader(TableField_FLFineMese)
+                Scp.CostoAggVal = reader(TableField_CostoAggVal)
+                Scp.CostoAggPerc = reader(TableField_CostoAggPerc)
+                Scp.TimeStamp = reader(TableField_TimeStampCol)
+            End If
+        Finally
+            ' The single connection is shared by every call, and an open reader keeps other
+            ' commands off it unless the connection allows multiple active result sets.
+            reader.Close()
+        End Try
 
         Return Scp
 
@@ -296,7 +299,7 @@ Public Class SchemaPagamentoClienteFattRate
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

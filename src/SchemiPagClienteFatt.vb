@@ -141,7 +141,7 @@ Public Class SchemiPagClienteFatt
         ' return.
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM ClienteFatturazione_SchemaPagamento WHERE IDSchemaPagClienteFatt = {0}", IDSchemaPagClienteFatt)
         Dim lMSSQL As MSSqlServer = New MSSqlServer
-        Dim sCodice As String = lMSSQL.ExecuteScalar(strSQL, _DBConn).ToString.Trim
+        Dim sCodice As String = Convert.ToString(lMSSQL.ExecuteScalar(strSQL, _DBConn)).Trim
 
         Return sCodice
     End Function
@@ -254,7 +254,7 @@ Public Class SchemiPagClienteFatt
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -168,7 +168,7 @@ Public Class SchemiPagFornitore
         CommandText = String.Format("SELECT TOP 1 Codice FROM Fornitore_SchemaPagamenti WHERE IDSchemaPagForn = {0}", IDSchemaPagForn)
 
         DBManager = New MSSqlServer
-        Result = DBManager.ExecuteScalar(CommandText, _DBConn).ToString.Trim
+        Result = Convert.ToString(DBManager.ExecuteScalar(CommandText, _DBConn)).Trim
         Return Result
     End Function
 #End Region
@@ -220,7 +220,7 @@ Public Class SchemiPagFornitore
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

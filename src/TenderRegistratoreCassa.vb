@@ -84,7 +84,8 @@ Public Class TendersRegistratoreCassa
 
         DBConn = New MSSqlServer
         strSQL = String.Format("SELECT TOP 1 IDPV FROM PuntoVendita WHERE Codice = '{0}'", CodicePV.Trim.Replace("'", "''"))
-        IDPV = DBConn.ExecuteScalar(strSQL, _DBConn)
+        IDPV = If(DBConn.ExecuteScalar(strSQL, _DBConn), -1)
+        If IDPV = -1 Then Return -1
 
         Rtn = GetItemID(Codice, IDPV, Descrizione, MakeItem)
 
@@ -112,7 +113,7 @@ Public Class TendersRegistratoreCassa
             NewItem.SetDefault()
 
             NewItem.IDPV = IDPV
-            NewItem.Codice = Codice.ToString
+            NewItem.Codice = Codice.Trim
             If String.IsNullOrWhiteSpace(Descrizione) Then
                 NewItem.Descrizione = "Tender " & Codice
             Else
@@ -163,7 +164,7 @@ Public Class TendersRegistratoreCassa
 
         strSQL = String.Format("SELECT Codice FROM {0} WHERE IDTenderRegCassa = {1}", TableName, IDTenderRegCassa)
         DBConn = New MSSqlServer
-        Rtn = DBConn.ExecuteScalar(strSQL, _DBConn).ToString
+        Rtn = Convert.ToString(DBConn.ExecuteScalar(strSQL, _DBConn))
 
         Return Rtn
     End Function
@@ -211,7 +212,7 @@ Public Class TendersRegistratoreCassa
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

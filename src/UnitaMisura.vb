@@ -226,8 +226,8 @@ Public Class UnitaMisura
   Protected Overridable Sub Dispose(disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        ' Only an open connection is closed and released here.
-        If _DBConn.State = ConnectionState.Open Then
+        ' The connection is closed and released here, whatever its state.
+        If _DBConn IsNot Nothing Then
           _DBConn.Close()
           _DBConn.Dispose()
           _DBConn = Nothing

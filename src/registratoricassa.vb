@@ -143,7 +143,7 @@ Public Class RegistratoriCassa
             Dim RC As New RegistratoreCassa
             RC.SetDefault()
             RC.IDPV = IDPV
-            RC.Codice = Codice.ToString
+            RC.Codice = Codice.Trim
             RC.Descrizione = "Cassa " & Codice
             AddItem(RC)
             RetValue = RC.ID
@@ -155,13 +155,14 @@ Public Class RegistratoriCassa
     Public Function GetItemID(ByVal Codice As String,
                               ByVal CodicePV As String,
                               Optional ByVal MakeItem As Boolean = False) As Integer
-        ' A Nothing CodicePV is searched as an empty code. When no store matches, Nothing converts
-        ' to 0 and the search runs with IDPV 0.
-        Dim IDPV As Integer = New TPSqlServer.MSSqlServer().ExecuteScalar(
+        ' A Nothing CodicePV is searched as an empty code. When no store matches, -1 is returned
+        ' and no register is made.
+        Dim IDPV As Integer = If(New TPSqlServer.MSSqlServer().ExecuteScalar(
             String.Format("SELECT TOP 1 {0} FROM {1} WHERE {2} = '{3}'",
                           TableField_IDPV, "PuntoVendita",
                           "Codice", If(CodicePV, String.Empty).Replace("'", "''")),
-            _DBConn)
+            _DBConn), -1)
+        If IDPV = -1 Then Return -1
 
         Return GetItemID(Codice, IDPV, MakeItem)
     End Function

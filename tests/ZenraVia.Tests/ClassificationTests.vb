@@ -78,6 +78,7 @@ Public Class ClassificationTests
             Dim ID = Grp.GetItemID("G1", True)
             Assert.Equal("Gruppo Articoli G1", Grp.GetItem(ID).Descrizione)
             Assert.Equal("G1", Grp.GetItemCode(ID))
+            Assert.Equal("", Grp.GetItemCode(-1))
             Dim Item = Grp.GetItem(ID)
             Item.Descrizione = "Gruppo"
             Grp.UpdItem(Item)

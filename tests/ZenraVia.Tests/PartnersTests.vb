@@ -86,7 +86,7 @@ Public Class PartnersTests
             Dim Other As New FornitoreDepositi.FornitoreDeposito
             Other.SetDefault()
             Assert.Equal(FornitoreDepositi.CheckItemResult.CodiceObbligatorio, Dep.CheckItem(Other))
-            Other.Codice = "D1"
+            Other.IDFornitore = 40 : Other.Codice = "D1"
             Assert.Equal(FornitoreDepositi.CheckItemResult.CodiceNonUnivoco, Dep.CheckItem(Other))
             Other.Codice = "D2"
             Assert.Equal(FornitoreDepositi.CheckItemResult.DescrizioneObbligatoria, Dep.CheckItem(Other))

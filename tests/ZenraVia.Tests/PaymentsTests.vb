@@ -32,6 +32,7 @@ Public Class PaymentsTests
             Assert.Equal(Item.ID, Schemi.GetItemID("RiBa 30 gg", False))
             Assert.Equal(Item.ID, Schemi.GetDefaultItemID())
             Assert.Equal("RB30", Schemi.GetItemCode(Item.ID))
+            Assert.Equal("", Schemi.GetItemCode(-1))
             Assert.Equal("RiBa", CStr(Schemi.ItemList(Nothing, "Codice = 'RB30'").Rows(0)("DescrTipoPagamento")))
             Dim Read = Schemi.GetItem(Item.ID)
             Assert.Equal(PagamentiBase.PagamentiBase_Tipo.RiBa, Read.CodTipoPagamento)
@@ -60,6 +61,7 @@ Public Class PaymentsTests
             Schemi.AddItem(Item)
             Assert.Equal(Item.ID, Schemi.GetDefaultItemID())
             Assert.Equal("BB60", Schemi.GetItemCode(Item.ID))
+            Assert.Equal("", Schemi.GetItemCode(-1))
             Assert.Equal(1, Schemi.Count("Codice = 'BB60'"))
             Dim Read = Schemi.GetItem(Item.ID)
             Assert.Equal((PagamentiBase.PagamentiBase_Tipo.Bonifico, True), (Read.CodTipoPagamento, Read.FLDefault))
@@ -170,6 +172,8 @@ Public Class PaymentsTests
             Assert.Equal({30D, 40D}, Group.Rows.Cast(Of DataRow).Select(Function(R) CDec(R("Importo"))))
             Assert.Equal(0, Scad.ItemGroupList(New String() {}).Rows.Count)
             Assert.Equal(3, Scad.ItemGroupList(Filter, "IDClienteFatt, Data").Rows.Count)
+            Db.Run("UPDATE ClienteFatturazione_ScadenzarioPagamenti SET IDSchemaPagClienteFattRata = 5 WHERE IDScadenzaPagClienteFatt = " & IDs(1))
+            Assert.Equal(3, Scad.GetPageCount(1, Filter))
         End Using
     End Sub
 
@@ -188,6 +192,8 @@ Public Class PaymentsTests
             Assert.Equal(2, Scad.ItemGroupList({IDs(0), IDs(2)}).Rows.Count)
             Assert.Equal(0, Scad.ItemGroupList(New String() {}).Rows.Count)
             Assert.Equal(3, Scad.ItemGroupList(Filter, "Data").Rows.Count)
+            Db.Run("INSERT INTO Fornitore_ScadenzarioPagamenti (IDFornitore, Data, Importo, IDSchemaPagFornRata) VALUES (720, '20260105', 5, 5)")
+            Assert.Equal(3, Scad.GetPageCount(1, Filter))
         End Using
     End Sub
 

@@ -28,6 +28,7 @@ Public Class ProductionTests
             Assert.Equal(-1, Rep.GetItemID_ByDescr(1001, " ", -1, -1))
             Assert.Equal(("", Iva), (Rep.GetItem(ByDescr).Codice, Rep.GetItem(ByDescr).IDAliquotaIVAMescita))
             Assert.Equal({"", "BAR"}, Rep.ItemListExports(1001).Rows.Cast(Of DataRow).Select(Function(R) CStr(R("Codice"))))
+            Assert.Equal(Rep.GetItemID_ByDescr(1001, " Sala", -1, -1), Rep.GetItemID_ByDescr(1001, " Sala", -1, -1))
 
             Dim Item = Rep.GetItem(ByDescr)
             Assert.Equal(HoReCaReparti.CheckItemResult.CodiceObbligatorio, Rep.CheckItem(Item))
@@ -69,6 +70,7 @@ Public Class ProductionTests
             Item.Codice = " M1 " : Item.Descrizione = "Laboratorio"
             Mag.AddItem(Item)
             Assert.Equal("M1", Mag.GetItemCode(Item.ID))
+            Assert.Equal("", Mag.GetItemCode(-1))
             Dim Read = Mag.GetItem(Item.ID)
             Read.Descrizione = "Laboratorio 2"
             Mag.UpdItem(Read)

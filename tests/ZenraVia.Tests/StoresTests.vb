@@ -48,9 +48,10 @@ Public Class StoresTests
             Assert.False(Pv.GetItem(Pv.GetItemID()).MagEsterno)
             Assert.Equal(Pv.GetItemCode(Pv.GetItemID()), Pv.GetItemCode())
 
-            Read.Descrizione = "Centro 2"
+            Read.Descrizione = "Centro 2" : Read.RagioneSociale2 = "Srl" : Read.DataAttivazione = #2/1/2024# : Read.CorrispettiviVentilazioneIVA = True
             Pv.UpdItem(Read)
-            Assert.Equal("Centro 2", Pv.GetItem(Item.ID).Descrizione)
+            Dim Saved = Pv.GetItem(Item.ID)
+            Assert.Equal(("Centro 2", "Srl", #2/1/2024#, True), (Saved.Descrizione, Saved.RagioneSociale2, Saved.DataAttivazione, Saved.CorrispettiviVentilazioneIVA))
             Assert.Throws(Of SqlException)(Sub() Pv.DelItem(Item))
             Pv.DelItem(Read)
             Assert.Equal(-1, Pv.GetItem(Item.ID).ID)
@@ -118,8 +119,10 @@ Public Class StoresTests
             Dim Days = Cal.GetCalendarioPV(901, 2024)
             Assert.Equal({1, 2}, Days.Rows.Cast(Of DataRow).Select(Function(R) CInt(R("Giorno"))))
 
-            Assert.True(Cal.CheckImportedDC(#3/1/2024#))
-            Assert.False(Cal.CheckImportedDC(#3/2/2024#))
+            Db.Run("INSERT INTO PuntoVendita_Calendario (IDPV, Data) VALUES (900, '20240301')")
+            Assert.True(Cal.CheckImportedDC(901, #3/1/2024#))
+            Assert.False(Cal.CheckImportedDC(900, #3/1/2024#))
+            Assert.False(Cal.CheckImportedDC(901, #3/2/2024#))
             Cal.SetGiornoChisura(901, #3/2/2024#, True)
             Assert.Equal(1, Cal.Count("IDPV = 901 AND FLGiornoChiusura = 1"))
             Assert.Equal(3, Cal.ItemList(Nothing, "IDPV = 901").Rows.Count)
@@ -196,6 +199,7 @@ Public Class StoresTests
             Dim ID = Reg.GetItemID("01", "PVR", True)
             Dim Read = Reg.GetItem("01", "PVR")
             Assert.Equal((ID, Store.ID, "Cassa 01", RegistratoriCassa.ModelloPrinter.DitronZip, Pv.GetClusterID(Store.ID)), (Read.ID, Read.IDPV, Read.Descrizione, Read.CodModelloPrinter, Read.IDClusterPrezzi))
+            Assert.Equal(Reg.GetItemID(" 02", Store.ID, True), Reg.GetItemID(" 02", Store.ID, True))
             Dim Listed = Reg.ItemList(Nothing, "IDRegCassa = " & ID).Rows(0)
             Assert.Equal(("Negozio PVR", "DitronZip"), (CStr(Listed("DescrPV")), CStr(Listed("DescrModelloPrinter"))))
 
@@ -255,6 +259,8 @@ Public Class StoresTests
             Dim ID = Tenders.GetItemID("T1", "PVT", " buoni pasto ", True)
             Assert.Equal(ID, Tenders.GetItemID("T1", Store.ID))
             Assert.Equal("T1", Tenders.GetItemCode(ID))
+            Assert.Equal("", Tenders.GetItemCode(-1))
+            Assert.Equal(-1, Tenders.GetItemID("T9", "NOPV", Nothing, True))
             Assert.Equal(ID, Tenders.GetItemID("BUONI PASTO", Store.ID, False))
             Dim ByDescr = Tenders.GetItemID("contanti", Store.ID, True)
             Assert.Equal("", Tenders.GetItemCode(ByDescr))
@@ -337,10 +343,10 @@ Public Class StoresTests
 
             Dim Card As New InfoCtrlIncassi_CircuitiCashless.InfoCtrlIncasso_CircuitiCashless
             Card.SetDefault()
-            Card.IDInfoCtrlIncasso = Item.ID : Card.IDCircuitoCassless = Circuito : Card.Importo = 100D
+            Card.IDInfoCtrlIncasso = Item.ID : Card.IDCircuitoCassless = Circuito : Card.Importo = 100D : Card.Nota = "POS 2"
             Cards.AddItem(Card)
             Dim CardRead = Cards.GetItem(Item.ID, Circuito)
-            Assert.Equal((100D, "Satispay"), (CardRead.Importo, CardRead.DescrCircuitoCashless))
+            Assert.Equal((100D, "Satispay", "POS 2"), (CardRead.Importo, CardRead.DescrCircuitoCashless, CardRead.Nota))
             Assert.Throws(Of SqlException)(Sub() Cards.AddItem(Card))
         End Using
     End Sub
