@@ -396,7 +396,7 @@ Public Class HoReCaReparti
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                ' The connection is closed and released only if still open; disposedValue is set
+                ' The connection is closed and released whatever its state; disposedValue is set
                 ' either way, so later calls do nothing.
                 If _DBConn IsNot Nothing Then
                     _DBConn.Close()
