@@ -302,7 +302,7 @@ Public Class Categorie
     ''' </summary>
     Public Function GetItem(ByVal IDCategoria As Integer) As Categoria
 
-        Dim Utente As Categoria
+        Dim Item As Categoria
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDCategoria = {1}", ViewName, IDCategoria)
 
         Dim MSDB As New MSSqlServer
@@ -310,18 +310,18 @@ Public Class Categorie
         Dim Reader As SqlDataReader = MSDB.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
 
 
-        Utente = New Categoria
-        Utente.SetDefault()
+        Item = New Categoria
+        Item.SetDefault()
         If Reader.Read Then
-            Utente.ID = Reader(TableField_ID)
-            Utente.Codice = Reader(TableField_Codice).ToString
-            Utente.Descrizione = Reader(TableField_Descrizione).ToString
-            Utente.Nota = Reader(TableField_Nota).ToString
-            Utente.TimeStamp = Reader(TableField_TimeStampCol)
+            Item.ID = Reader(TableField_ID)
+            Item.Codice = Reader(TableField_Codice).ToString
+            Item.Descrizione = Reader(TableField_Descrizione).ToString
+            Item.Nota = Reader(TableField_Nota).ToString
+            Item.TimeStamp = Reader(TableField_TimeStampCol)
         End If
         Reader.Close()
 
-        Return Utente
+        Return Item
 
     End Function
 

@@ -71,8 +71,8 @@ Public Class Classi
             strSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDCategoria = {1} AND IDClasse <> {2} AND Codice = '{3}'", TableName, IDCategoria, IDClasse, Codice.Trim.Replace("'", "''"))
         End If
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        Rtn = (CInt(DBConn.ExecuteScalar(strSQL, _DBConn)) = 0)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        Rtn = (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
 
         Return Rtn
     End Function
@@ -80,7 +80,7 @@ Public Class Classi
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String = "SELECT {0} FROM {1}"
         Dim Rtn As DataTable
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
         If Fields Is Nothing OrElse Fields.Length = 0 Then
@@ -100,8 +100,8 @@ Public Class Classi
         End If
 
         'Estrazione dei dati
-        DBConn = New MSSqlServer
-        Rtn = DBConn.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
+        MSDB = New MSSqlServer
+        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
 
         Return Rtn
     End Function
@@ -113,8 +113,8 @@ Public Class Classi
         SPParameters.ParametersName = {"@IDCategoria", "@Codice", "@Descrizione", "@Nota", "@IDRepartoCassa", "@TimeStampCol", "@IDClasse"}
         SPParameters.ParametersValue = {Item.IDCategoria, Item.Codice, Item.Descrizione, Item.Nota, Item.IDRepartoCassa, Nothing, -1}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.ID = SPParameters.IDFieldValue
         Item.TimeStamp = SPParameters.TimeStampFieldValue
@@ -127,8 +127,8 @@ Public Class Classi
         SPParameters.ParametersName = {"@IDClasse", "@IDCategoria", "@Codice", "@Descrizione", "@Nota", "@IDRepartoCassa", "@OriginalTimeStampCol", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.IDCategoria, Item.Codice, Item.Descrizione, Item.Nota, Item.IDRepartoCassa, Item.TimeStamp, Nothing}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.TimeStamp = SPParameters.TimeStampFieldValue
     End Sub
@@ -140,8 +140,8 @@ Public Class Classi
         SPParameters.ParametersName = {"@IDClasse", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.TimeStamp}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
     End Sub
 
     Public Function GetItemID(ByVal IDCategoria As Integer, ByVal Codice As String, Optional ByVal MakeItem As Boolean = False, Optional ByVal Descrizione As String = Nothing) As Integer
@@ -151,7 +151,7 @@ Public Class Classi
         Dim strSQL As String
         Dim Classe As Classe
         Dim obj As Object
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
 
         If String.IsNullOrWhiteSpace(Codice) OrElse IDCategoria = -1 Then Return -1
 
@@ -162,8 +162,8 @@ Public Class Classi
                                IDCategoria, _
                                Codice.Replace("'", "''"))
 
-        DBConn = New MSSqlServer
-        obj = DBConn.ExecuteScalar(strSQL, _DBConn)
+        MSDB = New MSSqlServer
+        obj = MSDB.ExecuteScalar(strSQL, _DBConn)
         If Not obj Is Nothing Then Rtn = obj
 
         If Rtn = -1 AndAlso MakeItem Then
@@ -188,13 +188,13 @@ Public Class Classi
 
     Public Function GetItem(ByVal IDClasse As Integer) As Classe
         Dim strSQL As String
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim DR As SqlDataReader
         Dim Rtn As Classe
 
         strSQL = String.Format("SELECT * FROM {0} WHERE IDClasse = {1}", ViewName, IDClasse)
-        DBConn = New MSSqlServer
-        DR = DBConn.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        MSDB = New MSSqlServer
+        DR = MSDB.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
 
         Rtn = New Classe
         Rtn.SetDefault()
@@ -224,8 +224,8 @@ Public Class Classi
 
 #Region "New/Dispose"
     Sub New(ByVal DBParams As DBParameters)
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        _DBConn = DBConn.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Private disposedValue As Boolean

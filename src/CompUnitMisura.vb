@@ -65,21 +65,21 @@ Public Class RepartiStatPV
 
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDRepStatPV = {1}", TableName, IDRepStatPV)
         Dim objMSSQLServer As New MSSqlServer
-        Dim dtrCompent As SqlClient.SqlDataReader = objMSSQLServer.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dtrReparto As SqlClient.SqlDataReader = objMSSQLServer.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
 
-        Dim recCompent As New RepartoStatPV
-        recCompent.SetDefault()
-        If dtrCompent.Read Then
-            recCompent.ID = dtrCompent.Item(TableField_ID)
-            recCompent.IDPV = dtrCompent.Item(TableField_IDPV)
-            recCompent.IDRepStatSede = dtrCompent.Item(TableField_IDRepStatSede)
-            recCompent.Codice = dtrCompent.Item(TableField_Codice).ToString
-            recCompent.Descrizione = dtrCompent.Item(TableField_Descrizione).ToString
-            recCompent.TimeStamp = dtrCompent.Item(TableField_TimeStampCol)
+        Dim recReparto As New RepartoStatPV
+        recReparto.SetDefault()
+        If dtrReparto.Read Then
+            recReparto.ID = dtrReparto.Item(TableField_ID)
+            recReparto.IDPV = dtrReparto.Item(TableField_IDPV)
+            recReparto.IDRepStatSede = dtrReparto.Item(TableField_IDRepStatSede)
+            recReparto.Codice = dtrReparto.Item(TableField_Codice).ToString
+            recReparto.Descrizione = dtrReparto.Item(TableField_Descrizione).ToString
+            recReparto.TimeStamp = dtrReparto.Item(TableField_TimeStampCol)
         End If
-        dtrCompent.Close()
+        dtrReparto.Close()
 
-        Return recCompent
+        Return recReparto
 
     End Function
 
@@ -309,19 +309,19 @@ Public Class Provenienze
 
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDProvenienza = {1}", TableName, IDProvenienza)
         Dim objMSSQLServer As New MSSqlServer
-        Dim dtrCompent As SqlClient.SqlDataReader = objMSSQLServer.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim dtrProvenienza As SqlClient.SqlDataReader = objMSSQLServer.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
 
-        Dim recCompent As New Provenienza
-        recCompent.SetDefault()
-        If dtrCompent.Read Then
-            recCompent.ID = dtrCompent.Item(TableField_ID)
-            recCompent.Codice = dtrCompent.Item(TableField_Codice).ToString
-            recCompent.Descrizione = dtrCompent.Item(TableField_Descrizione).ToString
-            recCompent.TimeStamp = dtrCompent.Item(TableField_TimeStampCol)
+        Dim recProvenienza As New Provenienza
+        recProvenienza.SetDefault()
+        If dtrProvenienza.Read Then
+            recProvenienza.ID = dtrProvenienza.Item(TableField_ID)
+            recProvenienza.Codice = dtrProvenienza.Item(TableField_Codice).ToString
+            recProvenienza.Descrizione = dtrProvenienza.Item(TableField_Descrizione).ToString
+            recProvenienza.TimeStamp = dtrProvenienza.Item(TableField_TimeStampCol)
         End If
-        dtrCompent.Close()
+        dtrProvenienza.Close()
 
-        Return recCompent
+        Return recProvenienza
 
     End Function
 

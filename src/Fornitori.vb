@@ -588,19 +588,19 @@ Public Class Fornitori
     ''' when not found and not created.
     ''' </summary>
     Public Overloads Function GetItemID(ByVal Codice As String, ByVal MakeItem As Boolean) As Integer
-        Dim id1 As Object
+        Dim objID As Object
         ' Unlike the uniqueness checks, the code is used exactly as given, without trimming;
         ' only quotes are doubled.
         Dim strSQL As String = String.Format("SELECT {0} FROM {1} WHERE Codice = '{2}'",
                                              TableField_ID, TableName, Codice.Replace("'", "''"))
 
         Dim db As New MSSqlServer
-        id1 = db.ExecuteScalar(strSQL, _DBConn)
+        objID = db.ExecuteScalar(strSQL, _DBConn)
 
         Dim ID As Integer = -1
 
-        If Not id1 Is Nothing Then
-            ID = id1
+        If Not objID Is Nothing Then
+            ID = objID
         End If
 
         ' With MakeItem set, a missing code creates a supplier on the spot. This bypasses
@@ -632,11 +632,11 @@ Public Class Fornitori
         ' With e-invoicing checks off, several suppliers can share a VAT number; only the
         ' first value returned is used, and without ORDER BY which one is not fixed. No match
         ' gives -1.
-        Dim id1 As Object = db.ExecuteScalar(strSQL, _DBConn)
-        If id1 Is Nothing Then
+        Dim objID As Object = db.ExecuteScalar(strSQL, _DBConn)
+        If objID Is Nothing Then
             Return -1
         Else
-            Return id1
+            Return objID
         End If
     End Function
 

@@ -145,8 +145,6 @@ Public Class MagazziniProduzione
     End Enum
 
     Public Function CheckItem(ByRef Item As MagazzinoProduzione) As MagazziniProduzione.CheckItemResult
-        Dim retVAll As MagazziniProduzione.CheckItemResult = CheckItemResult.OK
-
         ' Punto Vendita non selezionato
         If Item.IDPV = -1 Then
             Return CheckItemResult.IDPVErrato
@@ -157,7 +155,7 @@ Public Class MagazziniProduzione
             Return CheckItemResult.DescrizioneObbligatoria
         End If
 
-        Return retVAll
+        Return CheckItemResult.OK
     End Function
 
 #End Region

@@ -155,8 +155,6 @@ Public Class OperatoriProduzione
     End Enum
 
     Public Function CheckItem(ByRef Item As OperatoreProduzione) As OperatoriProduzione.CheckItemResult
-        Dim retVAll As OperatoriProduzione.CheckItemResult = CheckItemResult.OK
-
         ' Punto Vendita non selezionato
         If Item.IDPV = -1 Then
             Return CheckItemResult.IDPVErrato
@@ -167,7 +165,7 @@ Public Class OperatoriProduzione
             Return CheckItemResult.DescrizioneObbligatoria
         End If
 
-        Return retVAll
+        Return CheckItemResult.OK
     End Function
 
 #End Region

@@ -214,9 +214,9 @@ Public Class OperatoriRegistratoreCassa
     Public Function GetItemID(ByVal Codice As String, ByVal CodicePV As String, Optional ByVal MakeItem As Boolean = False) As Integer
 
         ' Recupero IDPV
-        Dim ms1 As New MSSqlServer
+        Dim ms As New MSSqlServer
         Dim strSQL As String = String.Format("SELECT TOP 1 IDPV FROM PuntoVendita WHERE Codice = '{0}'", CodicePV.Trim.Replace("'", "''"))
-        Dim IDPV As Integer = If(ms1.ExecuteScalar(strSQL, _DBConn), -1)
+        Dim IDPV As Integer = If(ms.ExecuteScalar(strSQL, _DBConn), -1)
         If IDPV = -1 Then Return -1
 
         Return GetItemID(Codice, IDPV, MakeItem)
@@ -290,8 +290,6 @@ Public Class OperatoriRegistratoreCassa
     End Enum
 
     Public Function CheckItem(ByRef Item As OperatoreRegistratoreCassa) As OperatoriRegistratoreCassa.CheckItemResult
-        Dim retVAll As OperatoriRegistratoreCassa.CheckItemResult = CheckItemResult.OK
-
         ' Verifico non ce ne sia già uno con lo stesso nome
         If String.IsNullOrWhiteSpace(Item.Codice) Then
             Return CheckItemResult.CodiceObbligatorio
@@ -304,7 +302,7 @@ Public Class OperatoriRegistratoreCassa
             Return CheckItemResult.DescrizioneObbligatoria
         End If
 
-        Return retVAll
+        Return CheckItemResult.OK
     End Function
 
 #End Region

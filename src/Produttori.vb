@@ -228,9 +228,9 @@ Public Class Produttori
                                  Codice.Trim.Replace("'", "''"))
         End If
         '----------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
+        Dim MSDB As New TPSqlServer.MSSqlServer
         ' The item counts as unique only when no other row has the same code.
-        CheckUniqueItemCod = CInt(CS.ExecuteScalar(sSQL, Me._DBConn)) = 0
+        CheckUniqueItemCod = CInt(MSDB.ExecuteScalar(sSQL, Me._DBConn)) = 0
 
     End Function
 
@@ -331,10 +331,10 @@ Public Class Produttori
                               Nothing,
                               -1}
         '-----------------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
+        Dim MSDB As New TPSqlServer.MSSqlServer
         ' This call must run before ID and TimeStamp are read back, since SP holds them only after
         ' execution.
-        CS.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
+        MSDB.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
         Item.ID = SP.IDFieldValue
         Item.TimeStamp = SP.TimeStampFieldValue
 
@@ -439,8 +439,8 @@ Public Class Produttori
                               Item.TimeStamp,
                               Nothing}
         '-----------------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
-        CS.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
         ' The refreshed row version replaces the old one, so the next UpdItem or DelItem on the
         ' same Item sends the current value.
         Item.TimeStamp = SP.TimeStampFieldValue
@@ -460,8 +460,8 @@ Public Class Produttori
         SP.ParametersValue = {Item.ID,
                               Item.TimeStamp}
         '-----------------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
-        CS.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(SP, Me._DBConn, TPSqlServer.MSSqlServer.ReturnValueType.None, 360)
 
     End Sub
 
@@ -471,9 +471,9 @@ Public Class Produttori
                                            TableName,
                                            IDProduttore)
         '--------------------------------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
+        Dim MSDB As New TPSqlServer.MSSqlServer
         Dim DR As SqlDataReader
-        DR = CS.ExecuteReader(sSQL, Me._DBConn, CommandBehavior.SingleResult, 360)
+        DR = MSDB.ExecuteReader(sSQL, Me._DBConn, CommandBehavior.SingleResult, 360)
         '----------------------------------
         Dim nItem As New Produttore
         ' If no row matches, the item keeps its defaults, ID = -1 and empty strings, so callers
@@ -548,8 +548,8 @@ Public Class Produttori
                                            TableField_ID, TableName, TableField_Codice,
                                            Codice.Replace("'", "''").Trim)
         '--------------------------------------------------------
-        Dim CS As New TPSqlServer.MSSqlServer
-        Dim objID As Object = CS.ExecuteScalar(sSQL, Me._DBConn)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Dim objID As Object = MSDB.ExecuteScalar(sSQL, Me._DBConn)
         Dim nID As Integer = -1
         ' If the lookup yields Nothing, nID stays -1, the same value used for "not found"
         ' elsewhere.

@@ -167,8 +167,8 @@ Public Class RegCassaRiepiloghiIVA
     Public Sub New(DBParams As MSSqlServer.DBParameters)
         MyBase.New()
 
-        Dim DBConn As New MSSqlServer
-        _DBConn = DBConn.OpenDBConn(DBParams, 400S, 120S)
+        Dim MSDB As New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400S, 120S)
     End Sub
 
 #Region "IDisposable Support"

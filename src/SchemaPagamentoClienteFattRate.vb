@@ -258,26 +258,26 @@ Public Class SchemaPagamentoClienteFattRate
     ''' fails.
     ''' </summary>
     Public Shared Function DataRow2Item(ByVal ItemRow As DataRow, Optional ByVal IDSchemaPagClienteFatt As Integer = -1) As SchemaPagamentoClienteFattRata
-        Dim Cliente As New SchemaPagamentoClienteFattRata
+        Dim Rata As New SchemaPagamentoClienteFattRata
 
 
-        Cliente.SetDefault()
+        Rata.SetDefault()
 
         If (IDSchemaPagClienteFatt = -1) Then
-            Cliente.IDSchemaPagClienteFatt = ItemRow(TableField_IDSchemaPagClienteFatt)
+            Rata.IDSchemaPagClienteFatt = ItemRow(TableField_IDSchemaPagClienteFatt)
         Else
-            Cliente.IDSchemaPagClienteFatt = IDSchemaPagClienteFatt
+            Rata.IDSchemaPagClienteFatt = IDSchemaPagClienteFatt
         End If
 
-        Cliente.ID = ItemRow(TableField_ID)
-        Cliente.Giorni = ItemRow(TableField_Giorni)
-        Cliente.Percentuale = ItemRow(TableField_Percentuale)
-        Cliente.FineMese = ItemRow(TableField_FLFineMese)
-        Cliente.CostoAggVal = ItemRow(TableField_CostoAggVal)
-        Cliente.CostoAggPerc = ItemRow(TableField_CostoAggPerc)
-        Cliente.TimeStamp = ItemRow(TableField_TimeStampCol)
+        Rata.ID = ItemRow(TableField_ID)
+        Rata.Giorni = ItemRow(TableField_Giorni)
+        Rata.Percentuale = ItemRow(TableField_Percentuale)
+        Rata.FineMese = ItemRow(TableField_FLFineMese)
+        Rata.CostoAggVal = ItemRow(TableField_CostoAggVal)
+        Rata.CostoAggPerc = ItemRow(TableField_CostoAggPerc)
+        Rata.TimeStamp = ItemRow(TableField_TimeStampCol)
 
-        Return Cliente
+        Return Rata
     End Function
 
     Sub New(DBParams As MSSqlServer.DBParameters)

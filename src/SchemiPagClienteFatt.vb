@@ -188,8 +188,8 @@ Public Class SchemiPagClienteFatt
         If Not String.IsNullOrWhiteSpace(Filter) Then sqlQuery &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then sqlQuery &= " ORDER BY " & Sort
 
-        Dim lMySQL As MSSqlServer = New MSSqlServer
-        Dim lTable As DataTable = lMySQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
+        Dim lMSSQL As MSSqlServer = New MSSqlServer
+        Dim lTable As DataTable = lMSSQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
 
         Return lTable
     End Function

@@ -69,15 +69,15 @@ Public Class SottoClassi
             strSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDClasse = {1} AND IDSottoClasse <> {2} AND Codice = '{3}'", TableName, IDClasse, IDSottoClasse, Codice.Trim.Replace("'", "''"))
         End If
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        Rtn = (CInt(DBConn.ExecuteScalar(strSQL, _DBConn)) = 0)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        Rtn = (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
 
         Return Rtn
     End Function
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String = "SELECT {0} FROM {1}"
         Dim Rtn As DataTable
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
         If Fields Is Nothing OrElse Fields.Length = 0 Then
@@ -97,8 +97,8 @@ Public Class SottoClassi
         End If
 
         'Estrazione dei dati
-        DBConn = New MSSqlServer
-        Rtn = DBConn.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
+        MSDB = New MSSqlServer
+        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
 
         Return Rtn
     End Function
@@ -109,8 +109,8 @@ Public Class SottoClassi
         SPParameters.ParametersName = {"@IDClasse", "@Codice", "@Descrizione", "@Nota", "@TimeStampCol", "@IDSottoClasse"}
         SPParameters.ParametersValue = {Item.IDClasse, Item.Codice, Item.Descrizione, Item.Nota, Nothing, -1}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.ID = SPParameters.IDFieldValue
         Item.TimeStamp = SPParameters.TimeStampFieldValue
@@ -123,8 +123,8 @@ Public Class SottoClassi
         SPParameters.ParametersName = {"@IDSottoClasse", "@IDClasse", "@Codice", "@Descrizione", "@Nota", "@OriginalTimeStampCol", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.IDClasse, Item.Codice, Item.Descrizione, Item.Nota, Item.TimeStamp, Nothing}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.TimeStamp = SPParameters.TimeStampFieldValue
     End Sub
@@ -136,8 +136,8 @@ Public Class SottoClassi
         SPParameters.ParametersName = {"@IDSottoClasse", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.TimeStamp}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
     End Sub
 
 
@@ -150,7 +150,7 @@ Public Class SottoClassi
         Dim strSQL As String
         Dim SottoClasse As SottoClasse
         Dim obj As Object
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
 
         If String.IsNullOrWhiteSpace(Codice) OrElse IDClasse = -1 Then Return -1
 
@@ -161,8 +161,8 @@ Public Class SottoClassi
                                IDClasse, _
                                Codice.Replace("'", "''"))
 
-        DBConn = New MSSqlServer
-        obj = DBConn.ExecuteScalar(strSQL, _DBConn)
+        MSDB = New MSSqlServer
+        obj = MSDB.ExecuteScalar(strSQL, _DBConn)
         If Not obj Is Nothing Then Rtn = obj
 
         If Rtn = -1 AndAlso MakeItem Then
@@ -187,13 +187,13 @@ Public Class SottoClassi
 
     Public Function GetItem(ByVal IDSottoClasse As Integer) As SottoClasse
         Dim strSQL As String
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim DR As SqlDataReader
         Dim Rtn As SottoClasse
 
         strSQL = String.Format("SELECT * FROM {0} WHERE IDSottoClasse = {1}", ViewName, IDSottoClasse)
-        DBConn = New MSSqlServer
-        DR = DBConn.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        MSDB = New MSSqlServer
+        DR = MSDB.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
 
         Rtn = New SottoClasse
         Rtn.SetDefault()
@@ -221,8 +221,8 @@ Public Class SottoClassi
 
 #Region "New/Dispose"
     Sub New(ByVal DBParams As DBParameters)
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        _DBConn = DBConn.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Private disposedValue As Boolean

@@ -47,8 +47,8 @@ Public Class TendersRegistratoreCassa
         SPParameters.ParametersName = {"@IDPV", "@Codice", "@Descrizione", "@FLContanti", "@Nota", "@TimeStampCol", "@IDTenderRegCassa"}
         SPParameters.ParametersValue = {Item.IDPV, Item.Codice, Item.Descrizione, IIf(Item.IsContanti, 1, 0), Item.Nota, Nothing, -1}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.ID = SPParameters.IDFieldValue
         Item.TimeStamp = SPParameters.TimeStampFieldValue
@@ -59,8 +59,8 @@ Public Class TendersRegistratoreCassa
         SPParameters.ParametersName = {"@IDTenderRegCassa", "@IDPV", "@Codice", "@Descrizione", "@FLContanti", "@Nota", "@OriginalTimeStampCol", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.IDPV, Item.Codice, Item.Descrizione, IIf(Item.IsContanti, 1, 0), Item.Nota, Item.TimeStamp, Nothing}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
 
         Item.TimeStamp = SPParameters.TimeStampFieldValue
     End Sub
@@ -70,21 +70,21 @@ Public Class TendersRegistratoreCassa
         SPParameters.ParametersName = {"@IDTenderRegCassa", "@TimeStampCol"}
         SPParameters.ParametersValue = {Item.ID, Item.TimeStamp}
 
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        DBConn.ExecStoredProcedure(SPParameters, _DBConn)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        MSDB.ExecStoredProcedure(SPParameters, _DBConn)
     End Sub
 
     Public Function GetItemID(ByVal Codice As String, ByVal CodicePV As String, Optional ByVal Descrizione As String = Nothing, Optional ByVal MakeItem As Boolean = False) As Integer
         'La funzione restituisce l'identificativo del tender a partire dalle info (Codice, Codice Punto Vendita)
         'Se impostato, se il tender non viene trovato la funzione provvede a crearlo sulla base dati
         Dim Rtn As Integer
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim strSQL As String
         Dim IDPV As Integer
 
-        DBConn = New MSSqlServer
+        MSDB = New MSSqlServer
         strSQL = String.Format("SELECT TOP 1 IDPV FROM PuntoVendita WHERE Codice = '{0}'", CodicePV.Trim.Replace("'", "''"))
-        IDPV = If(DBConn.ExecuteScalar(strSQL, _DBConn), -1)
+        IDPV = If(MSDB.ExecuteScalar(strSQL, _DBConn), -1)
         If IDPV = -1 Then Return -1
 
         Rtn = GetItemID(Codice, IDPV, Descrizione, MakeItem)
@@ -95,15 +95,15 @@ Public Class TendersRegistratoreCassa
     Public Function GetItemID(ByVal Codice As String, ByVal IDPV As Integer, Optional ByVal Descrizione As String = Nothing, Optional ByVal MakeItem As Boolean = False) As Integer
         'La funzione restituisce l'identificativo del tender a partire dal codice e dal punto vendita
         Dim Rtn As Integer
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim strSQL As String
         Dim obj As Object
 
         Rtn = -1
         strSQL = String.Format("SELECT IDTenderRegCassa FROM {0} WHERE Codice = '{1}' AND IDPV = {2}", TableName, Codice.Trim.Replace("'", "''"), IDPV)
 
-        DBConn = New MSSqlServer
-        obj = DBConn.ExecuteScalar(strSQL, _DBConn)
+        MSDB = New MSSqlServer
+        obj = MSDB.ExecuteScalar(strSQL, _DBConn)
         If Not obj Is Nothing Then Rtn = obj
 
         If Rtn = -1 AndAlso MakeItem Then
@@ -130,15 +130,15 @@ Public Class TendersRegistratoreCassa
     Public Function GetItemID(ByVal Descrizione As String, ByVal IDPV As Integer, ByVal MakeItem As Boolean) As Integer
         'La funzione restituisce l'identificativo del tender a partire dalla descrizione e dal punto vendita
         Dim Rtn As Integer
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim strSQL As String
         Dim obj As Object
 
         Rtn = -1
         strSQL = String.Format("SELECT IDTenderRegCassa FROM {0} WHERE Descrizione = '{1}' AND IDPV = {2}", TableName, Descrizione.Trim.Replace("'", "''"), IDPV)
 
-        DBConn = New MSSqlServer
-        obj = DBConn.ExecuteScalar(strSQL, _DBConn)
+        MSDB = New MSSqlServer
+        obj = MSDB.ExecuteScalar(strSQL, _DBConn)
         If Not obj Is Nothing Then Rtn = obj
 
         If Rtn = -1 AndAlso MakeItem Then
@@ -158,13 +158,13 @@ Public Class TendersRegistratoreCassa
         Return Rtn
     End Function
     Public Function GetItemCode(ByVal IDTenderRegCassa As Integer) As String
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
         Dim strSQL As String
         Dim Rtn As String
 
         strSQL = String.Format("SELECT Codice FROM {0} WHERE IDTenderRegCassa = {1}", TableName, IDTenderRegCassa)
-        DBConn = New MSSqlServer
-        Rtn = Convert.ToString(DBConn.ExecuteScalar(strSQL, _DBConn))
+        MSDB = New MSSqlServer
+        Rtn = Convert.ToString(MSDB.ExecuteScalar(strSQL, _DBConn))
 
         Return Rtn
     End Function
@@ -172,7 +172,7 @@ Public Class TendersRegistratoreCassa
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String
         Dim Rtn As DataTable
-        Dim DBConn As MSSqlServer
+        Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
         strSQL = "SELECT {0} FROM {1}"
@@ -193,8 +193,8 @@ Public Class TendersRegistratoreCassa
         End If
 
         'Estrazione dei dati
-        DBConn = New MSSqlServer
-        Rtn = DBConn.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
+        MSDB = New MSSqlServer
+        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
 
         Return Rtn
     End Function
@@ -203,8 +203,8 @@ Public Class TendersRegistratoreCassa
 
 #Region "New/Dispose"
     Sub New(ByVal DBParams As DBParameters)
-        Dim DBConn As MSSqlServer = New MSSqlServer
-        _DBConn = DBConn.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As MSSqlServer = New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Private disposedValue As Boolean
