@@ -171,7 +171,7 @@ Public Class Classi
             Classe.SetDefault()
 
             Classe.IDCategoria = IDCategoria
-            Classe.Codice = Codice.ToString
+            Classe.Codice = Codice
             If String.IsNullOrEmpty(Descrizione) Then
                 Classe.Descrizione = "Classe " & Codice
             Else

@@ -609,7 +609,7 @@ Public Class Fornitori
             Dim Item As Fornitore = Nothing
             Item.SetDefault()
 
-            Item.Codice = Codice.ToString
+            Item.Codice = Codice
             ' Example: Codice "A12" gives the description "Fornitore A12".
             Item.Descrizione = "Fornitore " & Codice
 

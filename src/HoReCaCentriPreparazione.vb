@@ -95,7 +95,7 @@ Public Class HoReCaCentriPreparazione
                 Dim NewItem As New HoReCaCentroPreparazione
                 NewItem.SetDefault()
                 NewItem.IDPV = IDPV
-                NewItem.Codice = Codice.ToString
+                NewItem.Codice = Codice
                 ' With no description, code K1 gives "Centro Preparazione K1". A given
                 ' description is stored trimmed.
                 If String.IsNullOrEmpty(Descrizione) Then

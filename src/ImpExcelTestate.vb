@@ -252,7 +252,7 @@ Public Class ImpExcelTestate
                             "@DecArrotondamento", "@Nota", "@TimeStampCol", "@IDImpExcelTestata"}
 
         ' The enum is sent as its number in text form, so TipoAnag.DocMag goes out as "2".
-        s.ParametersValue = {CInt(Item.CodTipo).ToString("D"),
+        s.ParametersValue = {Item.CodTipo.ToString("D"),
                             Item.Descrizione,
                             Item.FullFileName,
                             IIf(Item.RigaTestata, 1, 0),
@@ -330,7 +330,7 @@ Public Class ImpExcelTestate
                             "@TimeStampCol"}
 
         s.ParametersValue = {Item.ID,
-                            CInt(Item.CodTipo).ToString("D"),
+                            Item.CodTipo.ToString("D"),
                             Item.Descrizione,
                             Item.FullFileName,
                             IIf(Item.RigaTestata, 1, 0),

@@ -126,7 +126,7 @@ Public Class PagamentiFornitore
                                           "@" & TableField_ID
         }
         StoredProcProps.ParametersValue = {Item.IDFornitore,
-                                           CType(Item.CodTipo, PagamentiBase_Tipo).ToString("D"),
+                                           Item.CodTipo.ToString("D"),
                                            Item.Data,
                                            Item.IDContoCorrente,
                                            Item.NumeroAssegno,
@@ -161,7 +161,7 @@ Public Class PagamentiFornitore
         }
         StoredProcProps.ParametersValue = {Item.ID,
                                            Item.IDFornitore,
-                                           CType(Item.CodTipo, PagamentiBase_Tipo).ToString("D"),
+                                           Item.CodTipo.ToString("D"),
                                            Item.Data,
                                            Item.IDContoCorrente,
                                            Item.NumeroAssegno,

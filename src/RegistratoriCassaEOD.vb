@@ -174,7 +174,7 @@ Public Class RegistratoriCassaEOD
                                     "@IDTrasm", "@TimeStampCol", "@IDRegCassaEOD"}
         ' The state goes as its number in text, e.g. TrasmessoSenzaRisposta as "3". The last two
         ' values are placeholders for the returned timestamp and ID.
-        StoreProc.ParametersValue = New Object() {Item.IDRegCassa, Item.NumChiusura, Item.Data, Item.Corrispettivo, Item.Progressivo, Item.ValAnnulli, Item.ValResi, Item.ValSconti, Item.NumTransAbortite, Item.ValTransAbortite, CType(Item.CodStatoTrasm, StatoTrasm).ToString("D"),
+        StoreProc.ParametersValue = New Object() {Item.IDRegCassa, Item.NumChiusura, Item.Data, Item.Corrispettivo, Item.Progressivo, Item.ValAnnulli, Item.ValResi, Item.ValSconti, Item.NumTransAbortite, Item.ValTransAbortite, Item.CodStatoTrasm.ToString("D"),
                                   Item.IDTrasm, Nothing, -1}
 
         Dim Cmd As New MSSqlServer()
@@ -191,7 +191,7 @@ Public Class RegistratoriCassaEOD
         StoreProc.ParametersName = New String() {"@IDRegCassaEOD", "@IDRegCassa", "@NumChiusura", "@Data", "@Corrispettivo", "@Progressivo", "@ValAnnulli", "@ValResi", "@ValSconti", "@NumTransAbortite", "@ValTransAbortite",
                                         "@CodStatoTrasm", "@IDTrasm", "@OriginalTimeStampCol", "@TimeStampCol"}
         StoreProc.ParametersValue = New Object() {Item.ID, Item.IDRegCassa, Item.NumChiusura, Item.Data, Item.Corrispettivo, Item.Progressivo, Item.ValAnnulli, Item.ValResi, Item.ValSconti, Item.NumTransAbortite, Item.ValTransAbortite,
-                                    CType(Item.CodStatoTrasm, StatoTrasm).ToString("D"), Item.IDTrasm, Item.TimeStamp, Nothing}
+                                    Item.CodStatoTrasm.ToString("D"), Item.IDTrasm, Item.TimeStamp, Nothing}
 
         Dim Cmd As New MSSqlServer()
         Cmd.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)

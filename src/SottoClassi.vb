@@ -170,7 +170,7 @@ Public Class SottoClassi
             SottoClasse.SetDefault()
 
             SottoClasse.IDClasse = IDClasse
-            SottoClasse.Codice = Codice.ToString
+            SottoClasse.Codice = Codice
             If String.IsNullOrEmpty(Descrizione) Then
                 SottoClasse.Descrizione = "Sotto Classe " & Codice
             Else
