@@ -85,9 +85,7 @@ Public Class Categorie
 
 
         Dim MSDB As New MSSqlServer
-        Dim Dr As DataTable = MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
-
-        Return Dr
+        Return MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
 
     End Function
 
@@ -116,9 +114,7 @@ Public Class Categorie
 
 
         Dim MSDB As New MSSqlServer
-        Dim Dr As DataTable = MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
-
-        Return Dr
+        Return MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
 
     End Function
 
@@ -145,9 +141,7 @@ Public Class Categorie
         End If
 
         Dim MSDB As New MSSqlServer
-        Dim Dr As DataTable = MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
-
-        Return Dr
+        Return MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
 
     End Function
 

@@ -63,7 +63,6 @@ Public Class Classi
     Private Function CheckUniqueItemCod(ByVal Codice As String, ByVal IDCategoria As Integer, ByVal IDClasse As Integer) As Boolean
         'La funzione verifica che il codice della classe non sia gia utilizzato su tabella
         Dim strSQL As String
-        Dim Rtn As Boolean
 
         If IDClasse = -1 Then
             strSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDCategoria = {1} AND Codice = '{2}'", TableName, IDCategoria, Codice.Trim.Replace("'", "''"))
@@ -72,14 +71,11 @@ Public Class Classi
         End If
 
         Dim MSDB As MSSqlServer = New MSSqlServer
-        Rtn = (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
-
-        Return Rtn
+        Return (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
     End Function
 
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String = "SELECT {0} FROM {1}"
-        Dim Rtn As DataTable
         Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
@@ -101,9 +97,7 @@ Public Class Classi
 
         'Estrazione dei dati
         MSDB = New MSSqlServer
-        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
-
-        Return Rtn
+        Return MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
     End Function
 
     Public Sub AddItem(ByRef Item As Classe)

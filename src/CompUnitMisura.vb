@@ -503,9 +503,7 @@ Public Class ComponentiDistintaBase
 
         Dim SQLQuery As String = String.Format("SELECT TOP 1 Codice FROM ComponenteDistintaBase WHERE IDCompDistintaBase = {0}", IDCompDistintaBase)
         Dim objMSSQLServer As New MSSqlServer
-        Dim res As String = Convert.ToString(objMSSQLServer.ExecuteScalar(SQLQuery, _DBConn)).Trim
-
-        Return res
+        Return Convert.ToString(objMSSQLServer.ExecuteScalar(SQLQuery, _DBConn)).Trim
 
     End Function
 

@@ -57,8 +57,7 @@ Public Class Composizioni
             Dim Obj As New TPSqlServer.MSSqlServer
             ' COUNT(*) always returns one row, so the result is never empty. Zero matches
             ' means unique.
-            Dim Result As Boolean = CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
-            Return Result
+            Return CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
         End If
     End Function
     ''' <summary>
@@ -206,8 +205,7 @@ Public Class Composizioni
             SQLQuery &= " ORDER BY " & Sort
         End If
         Dim Obj As New TPSqlServer.MSSqlServer
-        Dim DBResult As DataTable = Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
-        Return DBResult
+        Return Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
     ''' <summary>
     ''' Tipi di Risultati possibili per il controllo Codice

@@ -28,9 +28,7 @@ Public Class ContiCorrente
     If (Not String.IsNullOrWhiteSpace(Sort)) Then sSql = sSql & " ORDER BY " & Sort
 
     Dim db As MSSqlServer = New MSSqlServer
-    Dim rsTemp As DataTable = db.GetDataTable(sSql, _DBConn, TableField_ID, 360)
-
-    Return rsTemp
+    Return db.GetDataTable(sSql, _DBConn, TableField_ID, 360)
   End Function
 
   Sub New(ByVal DBParams As MSSqlServer.DBParameters)

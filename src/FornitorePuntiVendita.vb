@@ -252,9 +252,7 @@ Public Class FornitorePuntiVendita
 
 
         Dim SQLS As New MSSqlServer
-        Dim Result As DataTable = SQLS.GetDataTable(Query, _DBConn, {TableField_IDPV, TableField_IDFornitore}, 360)
-
-        Return Result
+        Return SQLS.GetDataTable(Query, _DBConn, {TableField_IDPV, TableField_IDFornitore}, 360)
     End Function
 
     Public Sub AddItem(ByRef Item As FornitorePuntoVendita)
@@ -391,10 +389,7 @@ Public Class FornitorePuntiVendita
     End Sub
 
     Public Function CheckItem(ByRef Item As FornitorePuntoVendita) As CheckItemResult
-        Dim ReturnValue As CheckItemResult = CheckItemResult.OK
-
-
-        Return ReturnValue
+        Return CheckItemResult.OK
     End Function
 
     ''' <summary>

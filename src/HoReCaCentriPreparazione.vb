@@ -63,8 +63,7 @@ Public Class HoReCaCentriPreparazione
             SQLQuery = String.Format("SELECT COUNT(*) FROM {0} WHERE IDPV = {1} AND IDHoReCaCentroPrep <> {2} AND Codice = '{3}'", TableName, IDPV, ItemID, Codice.Trim.Replace("'", "''"))
         End If
         Dim Obj As New TPSqlServer.MSSqlServer
-        Dim Result As Boolean = CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
-        Return Result
+        Return CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
     End Function
     ''' <summary>
     ''' Recupera ID record a partire dall'oggetto specificato
@@ -231,8 +230,7 @@ Public Class HoReCaCentriPreparazione
             SQLQuery &= " ORDER BY " & Sort
         End If
         Dim Obj As New TPSqlServer.MSSqlServer
-        Dim DBResult As DataTable = Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
-        Return DBResult
+        Return Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>

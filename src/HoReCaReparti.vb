@@ -331,7 +331,6 @@ Public Class HoReCaReparti
     End Sub
 
     Public Function ItemList(Optional Fields() As String = Nothing, Optional Filter As String = Nothing, Optional Sort As String = Nothing) As DataTable
-        Dim ItemTable As DataTable
 
         Dim SQLQuery As String = "SELECT {0} FROM {1}"
         ' Nothing or an empty array selects every column of the view; otherwise the names are
@@ -352,9 +351,7 @@ Public Class HoReCaReparti
 
         Dim SQLServer As New MSSqlServer
 
-        ItemTable = SQLServer.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
-
-        Return ItemTable
+        Return SQLServer.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
 
     Public Function CheckItem(ByRef Item As HoReCaReparto) As CheckItemResult
@@ -369,7 +366,6 @@ Public Class HoReCaReparti
     End Function
 
     Public Function ItemListExports(IDPV As Integer) As DataTable
-        Dim DTHoReCaRep As DataTable
 
         Dim SQLStoredProcedure As New StoredProcedureProperty("uspGetElencoHoReCaRepartiExport", Nothing, Nothing)
 
@@ -378,9 +374,7 @@ Public Class HoReCaReparti
 
         Dim SQLServer As New MSSqlServer
 
-        DTHoReCaRep = SQLServer.GetDataTable(SQLStoredProcedure, _DBConn)
-
-        Return DTHoReCaRep
+        Return SQLServer.GetDataTable(SQLStoredProcedure, _DBConn)
     End Function
     '------------------------------------------------------------------------------------------------------------------
     Public Sub New(ByVal DBParams As DBParameters)

@@ -53,9 +53,7 @@ Public Class MagazziniProduzione
     Public Function GetItemCode(ByVal IDMagProd As Integer) As String
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM MagazzinoProduzione WHERE IDMagProd = {0}", IDMagProd)
         Dim ms As New MSSqlServer()
-        Dim retVal As String = Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
-
-        Return retVal
+        Return Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
 
     End Function
 
@@ -133,9 +131,7 @@ Public Class MagazziniProduzione
         If Not String.IsNullOrWhiteSpace(Sort) Then strSQL &= " ORDER BY " & Sort
 
         Dim ms As New MSSqlServer
-        Dim dt As DataTable = ms.GetDataTable(strSQL, DBConn, TableField_ID)
-
-        Return dt
+        Return ms.GetDataTable(strSQL, DBConn, TableField_ID)
     End Function
 
     Public Enum CheckItemResult As Integer

@@ -61,9 +61,7 @@ Public Class OperatoriProduzione
     Public Function GetItemCode(ByVal IDOperatoreProd As Integer) As String
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM OperatoreProduzione WHERE IDOperatoreProd = {0}", IDOperatoreProd)
         Dim ms As New MSSqlServer()
-        Dim retVal As String = Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
-
-        Return retVal
+        Return Convert.ToString(ms.ExecuteScalar(strSQL, _DBConn)).Trim
 
     End Function
 
@@ -143,9 +141,7 @@ Public Class OperatoriProduzione
         If Not String.IsNullOrWhiteSpace(Sort) Then strSQL &= " ORDER BY " & Sort
 
         Dim ms As New MSSqlServer
-        Dim dt As DataTable = ms.GetDataTable(strSQL, DBConn, TableField_ID)
-
-        Return dt
+        Return ms.GetDataTable(strSQL, DBConn, TableField_ID)
     End Function
 
     Public Enum CheckItemResult As Integer

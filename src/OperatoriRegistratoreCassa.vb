@@ -110,9 +110,7 @@ Public Class OperatoriRegistratoreCassa
         End If
 
         Dim ms As New MSSqlServer
-        Dim retVal As Boolean = CInt(ms.ExecuteScalar(strSQL, _DBConn)) = 0
-
-        Return retVal
+        Return CInt(ms.ExecuteScalar(strSQL, _DBConn)) = 0
     End Function
 
     Public Sub AddItem(ByRef Item As OperatoreRegistratoreCassa)
@@ -277,9 +275,7 @@ Public Class OperatoriRegistratoreCassa
         If Not String.IsNullOrWhiteSpace(Sort) Then strSQL &= " ORDER BY " & Sort
 
         Dim ms As New MSSqlServer
-        Dim dt As DataTable = ms.GetDataTable(strSQL, DBConn, TableField_ID)
-
-        Return dt
+        Return ms.GetDataTable(strSQL, DBConn, TableField_ID)
     End Function
 
     Public Enum CheckItemResult As Integer

@@ -128,7 +128,6 @@ Public Class PagamentiClienteFatt
                              Optional ByVal Sort As String = Nothing) As DataTable
         Dim CommandText As String
         Dim DBManager As MSSqlServer
-        Dim DTResult As DataTable
 
         CommandText = "SELECT {0} FROM {1}"
         If Fields Is Nothing OrElse Fields.Length = 0 Then
@@ -144,8 +143,7 @@ Public Class PagamentiClienteFatt
         End If
 
         DBManager = New MSSqlServer
-        DTResult = DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
-        Return DTResult
+        Return DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
     End Function
 
     Public Function GetPageIDs(ByVal PageNumber As Integer, ByVal MaxPageRows As Integer, _

@@ -160,7 +160,6 @@ Public Class PagamentoScadenzeClienteFatt
                                        Optional ByVal Sort As String = Nothing) As DataTable
         Dim CommandText As String
         Dim DBManager As MSSqlServer
-        Dim DTResult As DataTable
 
         CommandText = "SELECT {0} FROM {1}"
         If Fields Is Nothing OrElse Fields.Length = 0 Then
@@ -176,8 +175,7 @@ Public Class PagamentoScadenzeClienteFatt
         End If
 
         DBManager = New MSSqlServer
-        DTResult = DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
-        Return DTResult
+        Return DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
     End Function
 #End Region
 

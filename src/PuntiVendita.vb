@@ -447,12 +447,9 @@ Public Class PuntiVendita
     Public Function GetUltimaDataImportDocVend(IDPV As Integer) As Date
         Dim SQLCmd As String
         Dim DBMng As New MSSqlServer
-        Dim datRis As Date
 
         SQLCmd = String.Format("SELECT UltimaDataImportDocVend FROM PuntoVendita  WHERE IDPV = {0}", IDPV)
-        datRis = CDate(DBMng.ExecuteScalar(SQLCmd, _DBConn))
-
-        Return datRis
+        Return CDate(DBMng.ExecuteScalar(SQLCmd, _DBConn))
     End Function
 
     Public Sub SetUltimaDataImportDocVend(IDPV As Integer, Data As Date)

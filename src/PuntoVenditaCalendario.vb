@@ -69,9 +69,7 @@ Public Class PuntoVenditaCalendario
         If (Not String.IsNullOrWhiteSpace(Sort)) Then SQLQuery &= " ORDER BY " & Sort
 
         Dim sqlDB As New TPSqlServer.MSSqlServer()
-        Dim DT As DataTable = sqlDB.GetDataTable(SQLQuery, _DBConn, Nothing, 360)
-
-        Return DT
+        Return sqlDB.GetDataTable(SQLQuery, _DBConn, Nothing, 360)
     End Function
 
     Public Function Count(Optional ByVal Filter As String = Nothing) As Integer
@@ -118,9 +116,7 @@ Public Class PuntoVenditaCalendario
         StoredProc.ParametersValue = {IDPV, Anno}
 
         Dim sqlDB As New TPSqlServer.MSSqlServer()
-        Dim DTRetValue As DataTable = sqlDB.GetDataTable(StoredProc, _DBConn)
-
-        Return DTRetValue
+        Return sqlDB.GetDataTable(StoredProc, _DBConn)
     End Function
 
     Public Sub New(ByVal DBParams As TPSqlServer.MSSqlServer.DBParameters)

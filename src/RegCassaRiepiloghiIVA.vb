@@ -150,9 +150,7 @@ Public Class RegCassaRiepiloghiIVA
         If Not String.IsNullOrWhiteSpace(Sort) Then sQry &= " ORDER BY " & Sort
 
         Dim Cmd As New MSSqlServer()
-        Dim Data As DataTable = Cmd.GetDataTable(sQry, _DBConn, TableField_ID, 360)
-
-        Return Data
+        Return Cmd.GetDataTable(sQry, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>

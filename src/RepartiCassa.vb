@@ -37,13 +37,10 @@ Public Class RepartiCassa
             SQLString = String.Format("SELECT COUNT(*) FROM {0} WHERE IDRepartoCassa <> {1} AND Codice = '{2}'", TableName, ItemID, Codice.Trim.Replace("'", "''"))
         End If
 
-        Dim Check As Boolean
         Dim db As MSSqlServer = New MSSqlServer
         Dim result As Object
         result = db.ExecuteScalar(SQLString, _DBConn)
-        Check = (CInt(result) = 0)
-
-        Return Check
+        Return (CInt(result) = 0)
     End Function
 
 #End Region
@@ -303,7 +300,6 @@ Public Class RepartiCassa
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, _
                                                               Optional ByVal Filter As String = Nothing, _
                                                               Optional ByVal Sort As String = Nothing) As DataTable
-        Dim dt As DataTable
         Dim SQLSelect As String
 
         SQLSelect = "SELECT {0} FROM {1}"
@@ -317,9 +313,7 @@ Public Class RepartiCassa
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLSelect &= " ORDER BY " & Sort
 
         Dim db As MSSqlServer = New MSSqlServer
-        dt = db.GetDataTable(SQLSelect, _DBConn, TableField_ID, 360)
-
-        Return dt
+        Return db.GetDataTable(SQLSelect, _DBConn, TableField_ID, 360)
     End Function
 
 #End Region

@@ -44,13 +44,10 @@ Public Class RepartiProduzione
 
     Public Function GetItemCode(ByVal IDRepProd As Integer) As String
         Dim SQLSelect As String
-        Dim ItemCode As String
 
         SQLSelect = String.Format("SELECT TOP 1 Codice FROM RepartoProduzione WHERE IDRepProd = {0}", IDRepProd)
         Dim db As MSSqlServer = New MSSqlServer
-        ItemCode = Convert.ToString(db.ExecuteScalar(SQLSelect, _DBConn)).Trim
-
-        Return ItemCode
+        Return Convert.ToString(db.ExecuteScalar(SQLSelect, _DBConn)).Trim
     End Function
 
     Public Function GetItem(ByVal IDRepProd As Integer) As RepartoProduzione
@@ -143,7 +140,6 @@ Public Class RepartiProduzione
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, _
                                                               Optional ByVal Filter As String = Nothing, _
                                                               Optional ByVal Sort As String = Nothing) As DataTable
-        Dim dt As DataTable
         Dim SQLSelect As String
 
         SQLSelect = "SELECT {0} FROM {1}"
@@ -157,9 +153,7 @@ Public Class RepartiProduzione
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLSelect &= " ORDER BY " & Sort
 
         Dim db As MSSqlServer = New MSSqlServer
-        dt = db.GetDataTable(SQLSelect, _DBConn, TableField_ID, 360)
-
-        Return dt
+        Return db.GetDataTable(SQLSelect, _DBConn, TableField_ID, 360)
     End Function
 
     Public Function CheckItem(ByRef Item As RepartoProduzione) As CheckItemResult

@@ -49,8 +49,7 @@ Public Class RepartiStatSede
                                  TableName, ItemID, Codice.Trim().Replace("'", "''"))
         End If
         Dim sql As New MSSqlServer()
-        Dim toRet As Boolean = CInt(sql.ExecuteScalar(sSQL, _DBConn)) = 0
-        Return toRet
+        Return CInt(sql.ExecuteScalar(sSQL, _DBConn)) = 0
     End Function
 
 
@@ -153,8 +152,7 @@ Public Class RepartiStatSede
         End If
         Dim sql As New MSSqlServer()
 
-        Dim dt As DataTable = sql.GetDataTable(sSQL, _DBConn, TableField_ID, 360)
-        Return dt
+        Return sql.GetDataTable(sSQL, _DBConn, TableField_ID, 360)
     End Function
 
 

@@ -131,9 +131,7 @@ Public Class ScadenzarioPagamentiClientiFatt
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLQuery &= String.Format(" ORDER BY {0}", Sort)
 
         Dim SQLDB As New TPDB
-        Dim dt As DataTable = SQLDB.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
-
-        Return dt
+        Return SQLDB.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
 
     Public Sub New(ByVal DBParams As TPDB.DBParameters)

@@ -46,7 +46,6 @@ Public Class ScadenzarioPagamentiFornitori
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, _
                                                                Optional ByVal Filter As String = Nothing, _
                                                                Optional ByVal Sort As String = Nothing) As DataTable
-        Dim dt As DataTable
         Dim SQLSelect As String
 
         SQLSelect = "SELECT {0} FROM {1}"
@@ -60,9 +59,7 @@ Public Class ScadenzarioPagamentiFornitori
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLSelect &= " ORDER BY " & Sort
 
         Dim db As MSSqlServer = New MSSqlServer
-        dt = db.GetDataTable(SQLSelect, _DBConn, ScadenzarioPagamentiFornitori.TableField_ID, 360)
-
-        Return dt
+        Return db.GetDataTable(SQLSelect, _DBConn, ScadenzarioPagamentiFornitori.TableField_ID, 360)
     End Function
 
     ''' <summary>
@@ -93,15 +90,12 @@ Public Class ScadenzarioPagamentiFornitori
     ''' </summary>
     Public Function ItemGroupList(Optional ByVal Filter As String = Nothing, _
                                   Optional ByVal Sort As String = Nothing) As DataTable
-        Dim dt As DataTable
         Dim SQLSelect As String = "SELECT * FROM viewFornitore_ScadenzarioPagamenti_Testata"
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLSelect &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLSelect &= " ORDER BY " & Sort
 
         Dim db As MSSqlServer = New MSSqlServer
-        dt = db.GetDataTable(SQLSelect, _DBConn, Nothing, 360)
-
-        Return dt
+        Return db.GetDataTable(SQLSelect, _DBConn, Nothing, 360)
     End Function
 
     ''' <summary>
@@ -159,15 +153,12 @@ Public Class ScadenzarioPagamentiFornitori
 
     Public Function Count(Optional ByVal Filter As String = Nothing) As Integer
         Dim SQLSelect As String
-        Dim ItemCount As Integer
 
         SQLSelect = String.Format("SELECT COUNT(*) FROM {0}", TableName)
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLSelect &= " WHERE " & Filter
 
         Dim db As MSSqlServer = New MSSqlServer
-        ItemCount = db.ExecuteScalar(SQLSelect, _DBConn)
-
-        Return ItemCount
+        Return db.ExecuteScalar(SQLSelect, _DBConn)
     End Function
 
 

@@ -207,9 +207,7 @@ Public Class SchemaPagamentoClienteFattRate
         End If
 
         Dim MSDB As New MSSqlServer
-        Dim Dr As DataTable = MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
-
-        Return Dr
+        Return MSDB.GetDataTable(Template, _DBConn, TableField_ID, 360)
 
     End Function
 
@@ -228,9 +226,7 @@ Public Class SchemaPagamentoClienteFattRate
         End If
 
         Dim MSDB As New MSSqlServer
-        Dim Cnt As Integer = MSDB.ExecuteScalar(Template, _DBConn)
-
-        Return Cnt
+        Return MSDB.ExecuteScalar(Template, _DBConn)
     End Function
 
 #End Region

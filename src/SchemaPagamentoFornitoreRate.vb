@@ -141,9 +141,7 @@ Public Class SchemaPagamentoFornitoreRate
         If Not String.IsNullOrWhiteSpace(Sort) Then sqlQuery &= " ORDER BY " & Sort
 
         Dim lMSSQL As MSSqlServer = New MSSqlServer
-        Dim lTable As DataTable = lMSSQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
-
-        Return lTable
+        Return lMSSQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>

@@ -141,9 +141,7 @@ Public Class SchemiPagClienteFatt
         ' return.
         Dim strSQL As String = String.Format("SELECT TOP 1 Codice FROM ClienteFatturazione_SchemaPagamento WHERE IDSchemaPagClienteFatt = {0}", IDSchemaPagClienteFatt)
         Dim lMSSQL As MSSqlServer = New MSSqlServer
-        Dim sCodice As String = Convert.ToString(lMSSQL.ExecuteScalar(strSQL, _DBConn)).Trim
-
-        Return sCodice
+        Return Convert.ToString(lMSSQL.ExecuteScalar(strSQL, _DBConn)).Trim
     End Function
 
     Public Function GetItem(ByVal IDSchemaPagClienteFatt As Integer) As SchemaPagClienteFatt
@@ -189,9 +187,7 @@ Public Class SchemiPagClienteFatt
         If Not String.IsNullOrWhiteSpace(Sort) Then sqlQuery &= " ORDER BY " & Sort
 
         Dim lMSSQL As MSSqlServer = New MSSqlServer
-        Dim lTable As DataTable = lMSSQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
-
-        Return lTable
+        Return lMSSQL.GetDataTable(sqlQuery, _DBConn, TableField_ID, 360)
     End Function
 
 

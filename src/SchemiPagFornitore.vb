@@ -135,7 +135,6 @@ Public Class SchemiPagFornitore
                              Optional ByVal Sort As String = Nothing) As DataTable
         Dim CommandText As String
         Dim DBManager As MSSqlServer
-        Dim DTResult As DataTable
 
         CommandText = "SELECT {0} FROM {1}"
         If Fields Is Nothing OrElse Fields.Length = 0 Then
@@ -151,8 +150,7 @@ Public Class SchemiPagFornitore
         End If
 
         DBManager = New MSSqlServer
-        DTResult = DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
-        Return DTResult
+        Return DBManager.GetDataTable(CommandText, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>
@@ -163,13 +161,11 @@ Public Class SchemiPagFornitore
     Public Function GetItemCode(ByVal IDSchemaPagForn As Integer) As String
         Dim CommandText As String
         Dim DBManager As MSSqlServer
-        Dim Result As String
 
         CommandText = String.Format("SELECT TOP 1 Codice FROM Fornitore_SchemaPagamenti WHERE IDSchemaPagForn = {0}", IDSchemaPagForn)
 
         DBManager = New MSSqlServer
-        Result = Convert.ToString(DBManager.ExecuteScalar(CommandText, _DBConn)).Trim
-        Return Result
+        Return Convert.ToString(DBManager.ExecuteScalar(CommandText, _DBConn)).Trim
     End Function
 #End Region
 
@@ -197,7 +193,6 @@ Public Class SchemiPagFornitore
     Public Shadows Function Count(Optional ByVal Filter As String = Nothing) As Integer
         Dim CommandText As String
         Dim DBManager As MSSqlServer
-        Dim Result As Integer
 
         CommandText = String.Format("SELECT COUNT(*) FROM {0}", TableName)
         If Not String.IsNullOrWhiteSpace(Filter) Then
@@ -205,8 +200,7 @@ Public Class SchemiPagFornitore
         End If
 
         DBManager = New MSSqlServer
-        Result = DBManager.ExecuteScalar(CommandText, _DBConn)
-        Return Result
+        Return DBManager.ExecuteScalar(CommandText, _DBConn)
     End Function
 
     Sub New(ByVal DBParams As MSSqlServer.DBParameters)

@@ -61,7 +61,6 @@ Public Class SottoClassi
     Private Function CheckUniqueItemCod(ByVal Codice As String, ByVal IDClasse As Integer, ByVal IDSottoClasse As Integer) As Boolean
         'La funzione verifica che il codice della sotto classe non sia gia utilizzato su tabella
         Dim strSQL As String
-        Dim Rtn As Boolean
 
         If IDSottoClasse = -1 Then
             strSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDClasse = {1} AND Codice = '{2}'", TableName, IDClasse, Codice.Trim.Replace("'", "''"))
@@ -70,13 +69,10 @@ Public Class SottoClassi
         End If
 
         Dim MSDB As MSSqlServer = New MSSqlServer
-        Rtn = (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
-
-        Return Rtn
+        Return (CInt(MSDB.ExecuteScalar(strSQL, _DBConn)) = 0)
     End Function
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String = "SELECT {0} FROM {1}"
-        Dim Rtn As DataTable
         Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
@@ -98,9 +94,7 @@ Public Class SottoClassi
 
         'Estrazione dei dati
         MSDB = New MSSqlServer
-        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
-
-        Return Rtn
+        Return MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
     End Function
     Public Sub AddItem(ByRef Item As SottoClasse)
         Log.WriteLog(Log.LevelType.DEBUG, Log.LoggerType.FILE, String.Format("Insert Sotto Clase: '{0} - {1} - {2}'", Item.IDClasse, Item.Codice, Item.Descrizione))

@@ -77,7 +77,6 @@ Public Class TendersRegistratoreCassa
     Public Function GetItemID(ByVal Codice As String, ByVal CodicePV As String, Optional ByVal Descrizione As String = Nothing, Optional ByVal MakeItem As Boolean = False) As Integer
         'La funzione restituisce l'identificativo del tender a partire dalle info (Codice, Codice Punto Vendita)
         'Se impostato, se il tender non viene trovato la funzione provvede a crearlo sulla base dati
-        Dim Rtn As Integer
         Dim MSDB As MSSqlServer
         Dim strSQL As String
         Dim IDPV As Integer
@@ -87,9 +86,7 @@ Public Class TendersRegistratoreCassa
         IDPV = If(MSDB.ExecuteScalar(strSQL, _DBConn), -1)
         If IDPV = -1 Then Return -1
 
-        Rtn = GetItemID(Codice, IDPV, Descrizione, MakeItem)
-
-        Return Rtn
+        Return GetItemID(Codice, IDPV, Descrizione, MakeItem)
     End Function
 
     Public Function GetItemID(ByVal Codice As String, ByVal IDPV As Integer, Optional ByVal Descrizione As String = Nothing, Optional ByVal MakeItem As Boolean = False) As Integer
@@ -160,18 +157,14 @@ Public Class TendersRegistratoreCassa
     Public Function GetItemCode(ByVal IDTenderRegCassa As Integer) As String
         Dim MSDB As MSSqlServer
         Dim strSQL As String
-        Dim Rtn As String
 
         strSQL = String.Format("SELECT Codice FROM {0} WHERE IDTenderRegCassa = {1}", TableName, IDTenderRegCassa)
         MSDB = New MSSqlServer
-        Rtn = Convert.ToString(MSDB.ExecuteScalar(strSQL, _DBConn))
-
-        Return Rtn
+        Return Convert.ToString(MSDB.ExecuteScalar(strSQL, _DBConn))
     End Function
 
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
         Dim strSQL As String
-        Dim Rtn As DataTable
         Dim MSDB As MSSqlServer
 
         'Gestione campi da estrarre
@@ -194,9 +187,7 @@ Public Class TendersRegistratoreCassa
 
         'Estrazione dei dati
         MSDB = New MSSqlServer
-        Rtn = MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
-
-        Return Rtn
+        Return MSDB.GetDataTable(strSQL, _DBConn, TableField_ID, 360)
     End Function
 
 #End Region

@@ -96,9 +96,7 @@ Public Class UnitaMisura
 
     Dim sqlSr As New MSSqlServer
 
-    Dim RetDT As DataTable = sqlSr.GetDataTable(commandString, _DBConn, TableField_ID, 360)
-
-    Return RetDT
+    Return sqlSr.GetDataTable(commandString, _DBConn, TableField_ID, 360)
 
   End Function
 
@@ -144,9 +142,7 @@ Public Class UnitaMisura
       Return -1
     End If
 
-    Dim ID As Integer = retObject
-
-    Return ID
+    Return retObject
 
   End Function
 
@@ -163,9 +159,7 @@ Public Class UnitaMisura
       Return -1
     End If
 
-    Dim ID As Integer = retObject
-
-    Return ID
+    Return retObject
 
 
   End Function

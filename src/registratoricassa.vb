@@ -114,9 +114,7 @@ Public Class RegistratoriCassa
         End If
 
         Dim sqlDB As New TPSqlServer.MSSqlServer()
-        Dim Ret As Boolean = (sqlDB.ExecuteScalar(SQLQuery, _DBConn) = 0)
-
-        Return Ret
+        Return (sqlDB.ExecuteScalar(SQLQuery, _DBConn) = 0)
     End Function
 
     ''' <summary>
