@@ -56,8 +56,8 @@ Public Class ClienteFattDestinazioni
     ''' <returns></returns>
     Public Function [GetItem](ByVal IDClienteFattDest As Integer) As ClienteFattDestinazione
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDClienteFattDest = {1}", TableName, IDClienteFattDest)
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Dim DBRead As SqlClient.SqlDataReader = Obj.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Dim DBRead As SqlClient.SqlDataReader = MSDB.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
         Dim ReturnObj As New ClienteFattDestinazione
         ReturnObj.SetDefault()
         ' When no row matches the defaults stay, so an ID of -1 means the record was not
@@ -115,8 +115,8 @@ Public Class ClienteFattDestinazioni
         ' after the call.
         StoredProp.ParametersValue(7) = Nothing
         StoredProp.ParametersValue(8) = -1
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         ' Item is ByRef because the structure is a value type. Without it the caller would
         ' keep ID -1 and no timestamp after the insert.
         Item.ID = CInt(StoredProp.IDFieldValue)
@@ -153,8 +153,8 @@ Public Class ClienteFattDestinazioni
         ' value for the concurrency check.
         StoredProp.ParametersValue(8) = Item.TimeStamp
         StoredProp.ParametersValue(9) = Nothing
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         ' The stored timestamp is replaced by the one the procedure returns, so a following
         ' UpdItem or DelItem on the same item is compared against the current row version.
         Item.TimeStamp = StoredProp.TimeStampFieldValue
@@ -173,8 +173,8 @@ Public Class ClienteFattDestinazioni
         ' Deleting also needs the current timestamp, so the item must come from GetItem or
         ' from the last AddItem or UpdItem.
         StoredProp.ParametersValue(1) = Item.TimeStamp
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
     End Sub
     ''' <summary>
     ''' Tipi di Risultati possibili per il controllo Codice

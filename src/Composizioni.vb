@@ -54,10 +54,10 @@ Public Class Composizioni
             Else
                 SQLQuery = String.Format("SELECT COUNT(*) FROM {0} WHERE {1} <> {2} AND Codice = '{3}'", TableName, TableField_ID, ItemID, Codice.Trim.Replace("'", "''"))
             End If
-            Dim Obj As New TPSqlServer.MSSqlServer
+            Dim MSDB As New TPSqlServer.MSSqlServer
             ' COUNT(*) always returns one row, so the result is never empty. Zero matches
             ' means unique.
-            Return CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
+            Return CInt(MSDB.ExecuteScalar(SQLQuery, _DBConn)) = 0
         End If
     End Function
     ''' <summary>
@@ -72,8 +72,8 @@ Public Class Composizioni
             Return -1
         Else
             Dim SQLQuery As String = String.Format("SELECT {0} FROM {1} WHERE Codice = '{2}'", TableField_ID, TableName, Codice.Trim.Replace("'", "''"))
-            Dim Obj As New TPSqlServer.MSSqlServer
-            Dim Result As Object = Obj.ExecuteScalar(SQLQuery, _DBConn)
+            Dim MSDB As New TPSqlServer.MSSqlServer
+            Dim Result As Object = MSDB.ExecuteScalar(SQLQuery, _DBConn)
             Dim ItemID As Integer = -1
             If Result IsNot Nothing Then
                 ItemID = CInt(Result)
@@ -99,8 +99,8 @@ Public Class Composizioni
     ''' <returns></returns>
     Public Function [GetItem](ByVal IDComposizione As Integer) As Composizione
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", TableName, TableField_ID, IDComposizione)
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Dim DBRead As SqlClient.SqlDataReader = Obj.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Dim DBRead As SqlClient.SqlDataReader = MSDB.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
         Dim ReturnObj As New Composizione
         ReturnObj.SetDefault()
         ' No match leaves the defaults, so ID -1 means not found. ToString turns null text
@@ -133,8 +133,8 @@ Public Class Composizioni
         StoredProp.ParametersValue(1) = Item.Descrizione
         StoredProp.ParametersValue(2) = Nothing
         StoredProp.ParametersValue(3) = -1
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         Item.ID = CInt(StoredProp.IDFieldValue)
         Item.TimeStamp = StoredProp.TimeStampFieldValue
     End Sub
@@ -158,8 +158,8 @@ Public Class Composizioni
         ' and as the output placeholder. The new one is read back after the call.
         StoredProp.ParametersValue(3) = Item.TimeStamp
         StoredProp.ParametersValue(4) = Item.TimeStamp
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         ' Refreshing the timestamp lets the next UpdItem or DelItem on this item pass the
         ' check.
         Item.TimeStamp = StoredProp.TimeStampFieldValue
@@ -176,8 +176,8 @@ Public Class Composizioni
         ReDim StoredProp.ParametersValue(1)
         StoredProp.ParametersValue(0) = Item.ID
         StoredProp.ParametersValue(1) = Item.TimeStamp
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
     End Sub
     ''' <summary>
     ''' Lista Elementi 
@@ -204,8 +204,8 @@ Public Class Composizioni
         If Not String.IsNullOrWhiteSpace(Sort) Then
             SQLQuery &= " ORDER BY " & Sort
         End If
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Return Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Return MSDB.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
     ''' <summary>
     ''' Tipi di Risultati possibili per il controllo Codice
@@ -241,8 +241,8 @@ Public Class Composizioni
         End If
     End Function
     Public Sub New(ByVal DBParams As TPSqlServer.MSSqlServer.DBParameters)
-        Dim Obj As New TPSqlServer.MSSqlServer
-        _DBConn = Obj.OpenDBConn(DBParams, 400S, 120S)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400S, 120S)
     End Sub
 
 #Region "IDisposable Support"

@@ -62,8 +62,8 @@ Public Class HoReCaCentriPreparazione
             ' code.
             SQLQuery = String.Format("SELECT COUNT(*) FROM {0} WHERE IDPV = {1} AND IDHoReCaCentroPrep <> {2} AND Codice = '{3}'", TableName, IDPV, ItemID, Codice.Trim.Replace("'", "''"))
         End If
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Return CInt(Obj.ExecuteScalar(SQLQuery, _DBConn)) = 0
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Return CInt(MSDB.ExecuteScalar(SQLQuery, _DBConn)) = 0
     End Function
     ''' <summary>
     ''' Recupera ID record a partire dall'oggetto specificato
@@ -85,8 +85,8 @@ Public Class HoReCaCentriPreparazione
             ' Unlike CheckUniqueItemCod, the code is not trimmed here. Only single quotes are
             ' doubled.
             SQLQuery = String.Format("SELECT {0} FROM {1} WHERE IDPV = {2} AND Codice = '{3}'", TableField_ID, TableName, IDPV, Codice.Replace("'", "''"))
-            Dim Obj As New TPSqlServer.MSSqlServer
-            Dim Result As Object = Obj.ExecuteScalar(SQLQuery, _DBConn)
+            Dim MSDB As New TPSqlServer.MSSqlServer
+            Dim Result As Object = MSDB.ExecuteScalar(SQLQuery, _DBConn)
             If Result IsNot Nothing Then
                 OutID = CInt(Result)
             End If
@@ -119,8 +119,8 @@ Public Class HoReCaCentriPreparazione
         ' This reads from the view, which must expose the ID, IDPV, Codice, Descrizione and
         ' TimeStampCol columns read below.
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDHoReCaCentroPrep = {1}", ViewName, IDHoReCaCentroPrep)
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Dim DBRead As SqlClient.SqlDataReader = Obj.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Dim DBRead As SqlClient.SqlDataReader = MSDB.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
         Dim ReturnObj As New HoReCaCentroPreparazione
         ReturnObj.SetDefault()
         ' No match leaves the defaults, so ID -1 means not found. CInt throws if ID or IDPV is
@@ -158,8 +158,8 @@ Public Class HoReCaCentriPreparazione
         StoredProp.ParametersValue(2) = Item.Descrizione
         StoredProp.ParametersValue(3) = Nothing
         StoredProp.ParametersValue(4) = -1
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         Item.ID = CInt(StoredProp.IDFieldValue)
         Item.TimeStamp = StoredProp.TimeStampFieldValue
     End Sub
@@ -185,8 +185,8 @@ Public Class HoReCaCentriPreparazione
         ' next parameter receives the new one.
         StoredProp.ParametersValue(4) = Item.TimeStamp
         StoredProp.ParametersValue(5) = Nothing
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
         ' Refreshing the timestamp lets the next UpdItem or DelItem on this item pass the
         ' check.
         Item.TimeStamp = StoredProp.TimeStampFieldValue
@@ -204,8 +204,8 @@ Public Class HoReCaCentriPreparazione
         StoredProp.ParametersValue(0) = Item.ID
         ' The item must carry the current timestamp from GetItem or the last write.
         StoredProp.ParametersValue(1) = Item.TimeStamp
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Obj.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        MSDB.ExecStoredProcedure(StoredProp, _DBConn, TPSqlServer.MSSqlServer.ReturnValueType.NoReturnValue, 360)
     End Sub
     ''' <summary>
     ''' Lista Elementi 
@@ -229,8 +229,8 @@ Public Class HoReCaCentriPreparazione
         If Not String.IsNullOrWhiteSpace(Sort) Then
             SQLQuery &= " ORDER BY " & Sort
         End If
-        Dim Obj As New TPSqlServer.MSSqlServer
-        Return Obj.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
+        Dim MSDB As New TPSqlServer.MSSqlServer
+        Return MSDB.GetDataTable(SQLQuery, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>
@@ -273,9 +273,9 @@ Public Class HoReCaCentriPreparazione
         End If
     End Function
     Public Sub New(ByVal DBParams As TPSqlServer.MSSqlServer.DBParameters)
-        Dim Obj As New TPSqlServer.MSSqlServer
+        Dim MSDB As New TPSqlServer.MSSqlServer
         ' The connection opened here is owned by the instance and closed by Dispose.
-        _DBConn = Obj.OpenDBConn(DBParams, 400S, 120S)
+        _DBConn = MSDB.OpenDBConn(DBParams, 400S, 120S)
     End Sub
 
 #Region "IDisposable Support"

@@ -119,8 +119,8 @@ Public Class InfoCtrlIncassi
         Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspInsInfoCtrlIncasso", "@" & TableField_TimeStampCol, "@" & TableField_ID)
         ExecSP.ParametersName = {"@" & TableField_IDPV, "@" & TableField_IDRegCassa, "@" & TableField_Data, "@" & TableField_Corrispettivo, "@" & TableField_VersamentiBanca, "@" & TableField_UsciteCassa, "@FLInfoVerificatate", "@" & TableField_LogModifiche, "@" & TableField_Nota, "@" & TableField_TimeStampCol, "@" & TableField_ID}
         ExecSP.ParametersValue = {Item.IDPV, Item.IDRegCassa, Item.Data, Item.Corrispettivo, Item.VersamentiBanca, Item.UsciteCassa, If(Item.InfoVerificate, 1, 0), Item.LogModifiche, Item.Nota, Nothing, -1}
-        Dim sql As New MSSqlServer()
-        sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
         Item.ID = ExecSP.IDFieldValue
         Item.TimeStamp = ExecSP.TimeStampFieldValue
     End Sub
@@ -130,14 +130,14 @@ Public Class InfoCtrlIncassi
         Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspUpdInfoCtrlIncasso", "@" & TableField_TimeStampCol, Nothing)
         ExecSP.ParametersName = {"@" & TableField_ID, "@" & TableField_IDPV, "@" & TableField_IDRegCassa, "@" & TableField_Data, "@" & TableField_Corrispettivo, "@" & TableField_VersamentiBanca, "@" & TableField_UsciteCassa, "@FLInfoVerificatate", "@" & TableField_LogModifiche, "@" & TableField_Nota, "@Original" & TableField_TimeStampCol, "@" & TableField_TimeStampCol}
         ExecSP.ParametersValue = {Item.ID, Item.IDPV, Item.IDRegCassa, Item.Data, Item.Corrispettivo, Item.VersamentiBanca, Item.UsciteCassa, If(Item.InfoVerificate, 1, 0), Item.LogModifiche, Item.Nota, Item.TimeStamp, Nothing}
-        Dim sql As New MSSqlServer()
-        sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
         Item.TimeStamp = ExecSP.TimeStampFieldValue
     End Sub
 
     Sub UpdLogModifiche(IDInfoCtrlIncasso As Long, LogModifiche As String)
-        Dim sql As New MSSqlServer
-        sql.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} = '{2}' WHERE {3} = {4}", _
+        Dim MSDB As New MSSqlServer
+        MSDB.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} = '{2}' WHERE {3} = {4}", _
                                           TableName, TableField_LogModifiche, If(LogModifiche, "").Replace("'", "''"), TableField_ID, IDInfoCtrlIncasso), _
                                           _DBConn, 30)
 

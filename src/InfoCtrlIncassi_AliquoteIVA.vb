@@ -58,8 +58,8 @@ Public Class InfoCtrlIncassi_AliquoteIVA
        Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspInsInfoCtrlIncasso_AliquotaIVA", "@" & TableField_TimeStampCol, Nothing)
        ExecSP.ParametersName = {"@" & TableField_IDInfoCtrlIncasso, "@" & TableField_Aliquota, "@" & TableField_Importo, "@" & TableField_Nota, "@" & TableField_TimeStampCol}
        ExecSP.ParametersValue = {Item.IDInfoCtrlIncasso, Item.Aliquota, Item.Importo, Item.Nota, Nothing}
-       Dim sql As New MSSqlServer()
-       sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+       Dim MSDB As New MSSqlServer()
+       MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
        Item.TimeStamp = ExecSP.TimeStampFieldValue
    End Sub
 

@@ -64,8 +64,8 @@ Public Class InfoCtrlIncassi_CircuitiCashless
        Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspInsInfoCtrlIncasso_CricuitoCashless", "@" & TableField_TimeStampCol, Nothing)
        ExecSP.ParametersName = {"@" & TableField_IDInfoCtrlIncasso, "@" & TableField_IDCircuitoCassless, "@" & TableField_Importo, "@" & TableField_Nota, "@" & TableField_TimeStampCol}
        ExecSP.ParametersValue = {Item.IDInfoCtrlIncasso, Item.IDCircuitoCassless, Item.Importo, Item.Nota, Nothing}
-       Dim sql As New MSSqlServer()
-       sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+       Dim MSDB As New MSSqlServer()
+       MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
        Item.TimeStamp = ExecSP.TimeStampFieldValue
    End Sub
 

@@ -81,9 +81,9 @@ Public Class PagamentiClienteFatt
                                            Item.NumeroAssegno, Item.CROBonifico, Item.DataValuta, Item.InfoAggiuntive, _
                                            Item.Nota, Nothing, -1L}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.ID = CInt(CommandProperty.IDFieldValue)
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
@@ -102,9 +102,9 @@ Public Class PagamentiClienteFatt
                                            Item.NumeroAssegno, Item.CROBonifico, Item.DataValuta, Item.InfoAggiuntive, _
                                            Item.Nota, Item.TimeStamp, Nothing}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
     End Sub
@@ -118,9 +118,9 @@ Public Class PagamentiClienteFatt
         CommandProperty.ParametersName = {"@IDPagamentoClienteFatt", "@TimeStampCol"}
         CommandProperty.ParametersValue = {Item.ID, Item.TimeStamp}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
     End Sub
 
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, _
@@ -218,8 +218,8 @@ Public Class PagamentiClienteFatt
 #Region " IDisposable Support "
     Sub New(ByVal DBParams As MSSqlServer.DBParameters)
 
-        Dim objAnag As New MSSqlServer
-        _DBConn = objAnag.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
 
     End Sub
 

@@ -105,9 +105,9 @@ Public Class PagamentoScadenzeClienteFatt
                                            Nothing, _
                                            -1L}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.ID = CInt(CommandProperty.IDFieldValue)
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
@@ -132,9 +132,9 @@ Public Class PagamentoScadenzeClienteFatt
                                            Item.TimeStamp, _
                                            Nothing}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
     End Sub
@@ -150,9 +150,9 @@ Public Class PagamentoScadenzeClienteFatt
         CommandProperty.ParametersValue = {Item.ID, _
                                            Item.TimeStamp}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
     End Sub
 
     Public Overloads Function ItemList(Optional ByVal Fields() As String = Nothing, _
@@ -182,8 +182,8 @@ Public Class PagamentoScadenzeClienteFatt
 #Region " IDisposable Support "
     Sub New(ByVal DBParams As MSSqlServer.DBParameters)
 
-        Dim objAnag As New MSSqlServer
-        _DBConn = objAnag.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
 
     End Sub
 

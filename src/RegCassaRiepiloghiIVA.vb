@@ -60,10 +60,10 @@ Public Class RegCassaRiepiloghiIVA
     ''' -1 when nothing matches; with duplicates, TOP 1 without ORDER BY may return any one.
     ''' </summary>
     Public Function GetItemID(IDRegCassaEOD As Long, Aliquota As Decimal) As Long
-        Dim Cmd As New MSSqlServer
+        Dim MSDB As New MSSqlServer
 
         Dim sQry As String = String.Format("SELECT TOP 1 IDRegCassaRiepilogoIVA FROM RegistratoreCassa_RiepilogoIVA WHERE IDRegCassaEOD = {0} AND Aliquota = {1}", IDRegCassaEOD, Aliquota.ToString(Globalization.CultureInfo.InvariantCulture))
-        Dim Result As Object = Cmd.ExecuteScalar(sQry, _DBConn)
+        Dim Result As Object = MSDB.ExecuteScalar(sQry, _DBConn)
 
         Dim ID As Long = -1
         If Result IsNot Nothing Then ID = CLng(Result)
@@ -78,8 +78,8 @@ Public Class RegCassaRiepiloghiIVA
     Public Function GetItem(IDRegCassaRiepilogoIVA As Long) As RegCassaRiepilogoIVA
         Dim sQry As String = String.Format("SELECT * FROM {0} WHERE IDRegCassaRiepilogoIVA = {1}", TableName, IDRegCassaRiepilogoIVA)
 
-        Dim Cmd As New MSSqlServer()
-        Dim Rec As SqlClient.SqlDataReader = Cmd.ExecuteReader(sQry, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New MSSqlServer()
+        Dim Rec As SqlClient.SqlDataReader = MSDB.ExecuteReader(sQry, _DBConn, CommandBehavior.SingleResult, 360)
 
         Dim Item As New RegCassaRiepilogoIVA
         Item.SetDefault()
@@ -111,8 +111,8 @@ Public Class RegCassaRiepiloghiIVA
         ' timestamp and ID.
         StoreProc.ParametersValue = New Object() {Item.IDRegCassaEOD, Item.Aliquota, Item.Imponibile, Item.Imposta, Item.Totale, Nothing, -1}
 
-        Dim Cmd As New MSSqlServer()
-        Cmd.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
 
         Item.ID = CInt(StoreProc.IDFieldValue)
         Item.TimeStamp = StoreProc.TimeStampFieldValue
@@ -127,8 +127,8 @@ Public Class RegCassaRiepiloghiIVA
         StoreProc.ParametersName = New String() {"@IDRegCassaRiepilogoIVA", "@IDRegCassaEOD", "@Aliquota", "@Imponibile", "@Imposta", "@Totale", "@OriginalTimeStampCol", "@TimeStampCol"}
         StoreProc.ParametersValue = New Object() {Item.ID, Item.IDRegCassaEOD, Item.Aliquota, Item.Imponibile, Item.Imposta, Item.Totale, Item.TimeStamp, Nothing}
 
-        Dim Cmd As New MSSqlServer()
-        Cmd.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
 
         Item.TimeStamp = StoreProc.TimeStampFieldValue
     End Sub
@@ -149,8 +149,8 @@ Public Class RegCassaRiepiloghiIVA
         If Not String.IsNullOrWhiteSpace(Filter) Then sQry &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then sQry &= " ORDER BY " & Sort
 
-        Dim Cmd As New MSSqlServer()
-        Return Cmd.GetDataTable(sQry, _DBConn, TableField_ID, 360)
+        Dim MSDB As New MSSqlServer()
+        Return MSDB.GetDataTable(sQry, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>
@@ -158,8 +158,8 @@ Public Class RegCassaRiepiloghiIVA
     ''' RegistratoriCassaEOD.
     ''' </summary>
     Public Sub SetExportFlag(IDRegCassaRiepilogoIVA As Long)
-        Dim Cmd As MSSqlServer = New MSSqlServer()
-        Cmd.ExecuteNonQuery(String.Format("UPDATE {0} SET FLEsportato = 1 WHERE IDRegCassaRiepilogoIVA = {1}", TableName, IDRegCassaRiepilogoIVA), _DBConn, 30)
+        Dim MSDB As MSSqlServer = New MSSqlServer()
+        MSDB.ExecuteNonQuery(String.Format("UPDATE {0} SET FLEsportato = 1 WHERE IDRegCassaRiepilogoIVA = {1}", TableName, IDRegCassaRiepilogoIVA), _DBConn, 30)
     End Sub
 
     Public Sub New(DBParams As MSSqlServer.DBParameters)

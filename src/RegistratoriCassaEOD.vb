@@ -101,10 +101,10 @@ Public Class RegistratoriCassaEOD
     ''' milliseconds are dropped, so a stored time with a fractional second does not match.
     ''' </summary>
     Public Function GetItemID(IDRegCassa As Integer, NumChiusura As Integer, Data As Date) As Long
-        Dim Cmd As New MSSqlServer
+        Dim MSDB As New MSSqlServer
 
         Dim sQry As String = String.Format("SELECT TOP 1 IDREgCassaEOD FROM RegistratoreCassa_EOD WHERE IDRegCassa = {0} AND NumChiusura = {1} AND Data = '{2:yyyyMMdd HH:mm:ss}'", IDRegCassa, NumChiusura, Data)
-        Dim Result As Object = Cmd.ExecuteScalar(sQry, _DBConn)
+        Dim Result As Object = MSDB.ExecuteScalar(sQry, _DBConn)
 
         Dim ID As Long = -1
         If Result IsNot Nothing Then ID = CLng(Result)
@@ -117,10 +117,10 @@ Public Class RegistratoriCassaEOD
     ''' number, and returns the latest one by time; -1 when that day has none.
     ''' </summary>
     Public Function GetItemIDTemporaneo(IDRegCassa As Integer, NumChiusura As Integer, Data As Date) As Long
-        Dim Cmd As New MSSqlServer
+        Dim MSDB As New MSSqlServer
 
         Dim sQry As String = String.Format("SELECT TOP 1 IDREgCassaEOD FROM RegistratoreCassa_EOD WHERE IDRegCassa = {0} AND Data BETWEEN '{1:yyyyMMdd}' AND '{1:yyyyMMdd 23:59:59}' ORDER BY Data DESC", IDRegCassa, Data)
-        Dim Result As Object = Cmd.ExecuteScalar(sQry, _DBConn)
+        Dim Result As Object = MSDB.ExecuteScalar(sQry, _DBConn)
 
         Dim ID As Long = -1
         If Result IsNot Nothing Then ID = CLng(Result)
@@ -135,8 +135,8 @@ Public Class RegistratoriCassaEOD
     Public Function GetItem(IDRegCassaEOD As Long) As RegistratoreCassaEOD
         Dim sQry As String = String.Format("SELECT * FROM {0} WHERE IDRegCassaEOD = {1}", TableName, IDRegCassaEOD)
 
-        Dim Cmd As New MSSqlServer()
-        Dim Rec As SqlClient.SqlDataReader = Cmd.ExecuteReader(sQry, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New MSSqlServer()
+        Dim Rec As SqlClient.SqlDataReader = MSDB.ExecuteReader(sQry, _DBConn, CommandBehavior.SingleResult, 360)
 
         Dim Item As New RegistratoreCassaEOD
         Item.SetDefault()
@@ -177,8 +177,8 @@ Public Class RegistratoriCassaEOD
         StoreProc.ParametersValue = New Object() {Item.IDRegCassa, Item.NumChiusura, Item.Data, Item.Corrispettivo, Item.Progressivo, Item.ValAnnulli, Item.ValResi, Item.ValSconti, Item.NumTransAbortite, Item.ValTransAbortite, Item.CodStatoTrasm.ToString("D"),
                                   Item.IDTrasm, Nothing, -1}
 
-        Dim Cmd As New MSSqlServer()
-        Cmd.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
 
         ' The new key and row version come back through the parameters named in the constructor
         ' above; Item is ByRef so the caller sees them.
@@ -193,8 +193,8 @@ Public Class RegistratoriCassaEOD
         StoreProc.ParametersValue = New Object() {Item.ID, Item.IDRegCassa, Item.NumChiusura, Item.Data, Item.Corrispettivo, Item.Progressivo, Item.ValAnnulli, Item.ValResi, Item.ValSconti, Item.NumTransAbortite, Item.ValTransAbortite,
                                     Item.CodStatoTrasm.ToString("D"), Item.IDTrasm, Item.TimeStamp, Nothing}
 
-        Dim Cmd As New MSSqlServer()
-        Cmd.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(StoreProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
 
         Item.TimeStamp = StoreProc.TimeStampFieldValue
     End Sub
@@ -216,8 +216,8 @@ Public Class RegistratoriCassaEOD
         If Not String.IsNullOrWhiteSpace(Filter) Then sQry &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then sQry &= " ORDER BY " & Sort
 
-        Dim Cmd As New MSSqlServer()
-        Return Cmd.GetDataTable(sQry, _DBConn, TableField_ID, 360)
+        Dim MSDB As New MSSqlServer()
+        Return MSDB.GetDataTable(sQry, _DBConn, TableField_ID, 360)
     End Function
 
     ''' <summary>
@@ -225,8 +225,8 @@ Public Class RegistratoriCassaEOD
     ''' error.
     ''' </summary>
     Public Sub SetExportFlag(IDRegCassaEOD As Long)
-        Dim Cmd As MSSqlServer = New MSSqlServer()
-        Cmd.ExecuteNonQuery(String.Format("UPDATE {0} SET FLEsportato = 1 WHERE IDRegCassaEOD = {1}", TableName, IDRegCassaEOD), _DBConn, 30)
+        Dim MSDB As MSSqlServer = New MSSqlServer()
+        MSDB.ExecuteNonQuery(String.Format("UPDATE {0} SET FLEsportato = 1 WHERE IDRegCassaEOD = {1}", TableName, IDRegCassaEOD), _DBConn, 30)
     End Sub
 
     Public Sub New(DBParams As MSSqlServer.DBParameters)

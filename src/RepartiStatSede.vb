@@ -48,8 +48,8 @@ Public Class RepartiStatSede
             sSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDRepStatSede <> {1} AND Codice = '{2}'", _
                                  TableName, ItemID, Codice.Trim().Replace("'", "''"))
         End If
-        Dim sql As New MSSqlServer()
-        Return CInt(sql.ExecuteScalar(sSQL, _DBConn)) = 0
+        Dim MSDB As New MSSqlServer()
+        Return CInt(MSDB.ExecuteScalar(sSQL, _DBConn)) = 0
     End Function
 
 
@@ -57,8 +57,8 @@ Public Class RepartiStatSede
         Dim sSQL As String
         sSQL = String.Format("SELECT * FROM {0} WHERE IDRepStatSede = {1}", TableName, IDRepStatPV)
 
-        Dim sql As New MSSqlServer()
-        Dim rd As SqlClient.SqlDataReader = sql.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSDB As New MSSqlServer()
+        Dim rd As SqlClient.SqlDataReader = MSDB.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
         Dim toRet As RepartoStatSede
         toRet.SetDefault()
         If rd.Read() Then
@@ -79,8 +79,8 @@ Public Class RepartiStatSede
         Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspInsRepStatSede", "@" & TableField_TimeStampCol, "@" & TableField_ID)
         ExecSP.ParametersName = {"@" & TableField_Codice, "@" & TableField_Descrizione, "@" & TableField_TimeStampCol, "@" & TableField_ID}
         ExecSP.ParametersValue = {Item.Codice, Item.Descrizione, Nothing, -1}
-        Dim sql As New MSSqlServer()
-        sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
         Item.ID = ExecSP.IDFieldValue
         Item.TimeStamp = ExecSP.TimeStampFieldValue
     End Sub
@@ -91,8 +91,8 @@ Public Class RepartiStatSede
         Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspUpdRepStatSede", "@" & TableField_TimeStampCol, Nothing)
         ExecSP.ParametersName = {"@" & TableField_ID, "@" & TableField_Codice, "@" & TableField_Descrizione, "@Original" & TableField_TimeStampCol, "@" & TableField_TimeStampCol}
         ExecSP.ParametersValue = {Item.ID, Item.Codice, Item.Descrizione, Item.TimeStamp, Nothing}
-        Dim sql As New MSSqlServer()
-        sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
         Item.TimeStamp = ExecSP.TimeStampFieldValue
     End Sub
 
@@ -102,16 +102,16 @@ Public Class RepartiStatSede
         Dim ExecSP As StoredProcedureProperty = New StoredProcedureProperty("uspDelRepStatSede", Nothing, Nothing)
         ExecSP.ParametersName = {"@" & TableField_ID, "@" & TableField_TimeStampCol}
         ExecSP.ParametersValue = {Item.ID, Item.TimeStamp}
-        Dim sql As New MSSqlServer()
-        sql.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
+        Dim MSDB As New MSSqlServer()
+        MSDB.ExecStoredProcedure(ExecSP, _DBConn, ReturnValueType.NoReturn, 360)
     End Sub
 
     Function GetItemID(IDPV As Integer, Codice As String, Optional MakeItem As Boolean = False) As Integer
         Dim toRet As Integer = -1
         Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE Codice = '{3}'", _
                                            TableField_ID, TableName, IDPV, If(Codice, "").Replace("'", "''"))
-        Dim sql As New MSSqlServer()
-        Dim res As Object = sql.ExecuteScalar(sSQL, _DBConn)
+        Dim MSDB As New MSSqlServer()
+        Dim res As Object = MSDB.ExecuteScalar(sSQL, _DBConn)
         If Not res Is Nothing Then toRet = CInt(res)
         If toRet = -1 AndAlso MakeItem Then
             Dim Item As RepartoStatSede
@@ -150,15 +150,15 @@ Public Class RepartiStatSede
         If Not String.IsNullOrWhiteSpace(Sort) Then
             sSQL &= " ORDER BY " & Sort
         End If
-        Dim sql As New MSSqlServer()
+        Dim MSDB As New MSSqlServer()
 
-        Return sql.GetDataTable(sSQL, _DBConn, TableField_ID, 360)
+        Return MSDB.GetDataTable(sSQL, _DBConn, TableField_ID, 360)
     End Function
 
 
     Sub New(DBParams As DBParameters)
-        Dim sql As New MSSqlServer()
-        _DBConn = sql.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As New MSSqlServer()
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
     End Sub
 
 #Region "IDisposable Support"

@@ -82,9 +82,9 @@ Public Class SchemiPagFornitore
         CommandProperty.ParametersValue = {Item.Codice, Item.Descrizione, Item.CodTipoPagamento.ToString("D"), IIf(Item.FLDefault, 1, 0), _
                                            Item.Nota, Nothing, -1}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.ID = CommandProperty.IDFieldValue
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
@@ -100,9 +100,9 @@ Public Class SchemiPagFornitore
         CommandProperty.ParametersValue = {Item.ID, Item.Codice, Item.Descrizione, Item.CodTipoPagamento.ToString("D"), IIf(Item.FLDefault, 1, 0), _
                                            Item.Nota, Item.TimeStamp, Nothing}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
 
         Item.TimeStamp = CommandProperty.TimeStampFieldValue
     End Sub
@@ -117,9 +117,9 @@ Public Class SchemiPagFornitore
         CommandProperty.ParametersValue = {Item.ID, _
                                            Item.TimeStamp}
 
-        Dim objAnag As New MSSqlServer
+        Dim MSDB As New MSSqlServer
         CmdReturnValue = MSSqlServer.ReturnValueType.ReturnValue
-        objAnag.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
+        MSDB.ExecStoredProcedure(CommandProperty, _DBConn, CmdReturnValue, 360)
     End Sub
 
 #Region "Schemi di Pagamento Fornitore"
@@ -204,8 +204,8 @@ Public Class SchemiPagFornitore
     End Function
 
     Sub New(ByVal DBParams As MSSqlServer.DBParameters)
-        Dim objAnag As New MSSqlServer
-        _DBConn = objAnag.OpenDBConn(DBParams, 400, 120)
+        Dim MSDB As New MSSqlServer
+        _DBConn = MSDB.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     ' Rilevamento di chiamate ridondanti
