@@ -95,7 +95,7 @@ Public Class BanchiBilancia
         If Reader.Read Then
             Item.ID = Reader(TableField_ID)
             Item.Numero = Reader(TableField_Numero)
-            Item.Descrizione = Reader("Descrizione").ToString
+            Item.Descrizione = Reader(TableField_Descrizione).ToString
             Item.PrefissoEANSingleTicket = Reader(TableField_PrefissoEANSingleTicket).ToString
             Item.Nota = Reader(TableField_Nota).ToString
             Item.TimeStamp = Reader(TableField_TimeStampCol)

@@ -187,7 +187,7 @@ Public Class ImpExcelTestate
                 ' CodTipo is stored as a small integer. CType to the enum does not reject values
                 ' outside 0–2.
                 r.CodTipo = CType(CShort(rdr(TableField_CodTipo)), ImpExcelAnagInfo.TipoAnag)
-                r.Descrizione = rdr(CaptionField_Descrizione).ToString
+                r.Descrizione = rdr(TableField_Descrizione).ToString
                 r.FullFileName = rdr(TableField_FullFileName).ToString
                 r.OffSetRighe = CShort(rdr(TableField_OffSetRighe))
                 r.NomeFoglio = rdr(TableField_NomeFoglio).ToString

@@ -68,7 +68,7 @@ Public Class PagamentoScadenzeFornitore
             Item.ID = CType(rd(TableField_ID), Long)
             Item.IDPagamentoFornitore = CType(rd(TableField_IDPagamentoForn), Long)
             Item.IDScadenzaPagFornitore = CType(rd(TableField_IDScadenzaPagForn), Long)
-            Item.Importo = CType(rd("Importo"), Decimal)
+            Item.Importo = CType(rd(TableField_Importo), Decimal)
             Item.TimeStamp = rd(TableField_TimeStampCol)
         End If
         rd.Close()

@@ -411,7 +411,7 @@ Public Class PuntiVendita
 
         SQLDr = DBMng.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
         While SQLDr.Read
-            Ris.Add(SQLDr("Codice").ToString)
+            Ris.Add(SQLDr(TableField_Codice).ToString)
         End While
         SQLDr.Close()
 

@@ -87,10 +87,10 @@ Public Class RegCassaRiepiloghiIVA
         If Rec.Read Then
             Item.ID = CLng(Rec(TableField_ID))
             Item.IDRegCassaEOD = CLng(Rec(TableField_IDRegCassaEOD))
-            Item.Aliquota = CDec(Rec("Aliquota"))
-            Item.Imponibile = CDec(Rec("Imponibile"))
-            Item.Imposta = CDec(Rec("Imposta"))
-            Item.Totale = CDec(Rec("Totale"))
+            Item.Aliquota = CDec(Rec(TableField_Aliquota))
+            Item.Imponibile = CDec(Rec(TableField_Imponibile))
+            Item.Imposta = CDec(Rec(TableField_Imposta))
+            Item.Totale = CDec(Rec(TableField_Totale))
             Item.TimeStamp = Rec(TableField_TimeStampCol)
         End If
 

@@ -63,8 +63,8 @@ Public Class RepartiStatSede
         toRet.SetDefault()
         If rd.Read() Then
             toRet.ID = rd(TableField_ID)
-            toRet.Codice = rd("Codice").ToString()
-            toRet.Descrizione = rd("Descrizione").ToString()
+            toRet.Codice = rd(TableField_Codice).ToString()
+            toRet.Descrizione = rd(TableField_Descrizione).ToString()
             toRet.TimeStamp = rd(TableField_TimeStampCol)
         End If
 

@@ -43,8 +43,8 @@ Public Class ClusterPrezzi
 
         If (Reader.Read() = True) Then
             Item.ID = Reader.Item(TableField_ID)
-            Item.Codice = Reader.Item("Codice").ToString
-            Item.Descrizione = Reader.Item("Descrizione").ToString
+            Item.Codice = Reader.Item(TableField_Codice).ToString
+            Item.Descrizione = Reader.Item(TableField_Descrizione).ToString
 
             Item.TimeStamp = Reader.Item(TableField_TimeStampCol)
         End If

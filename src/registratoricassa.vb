@@ -183,8 +183,8 @@ Public Class RegistratoriCassa
         If (Reader.Read() = True) Then
             RC.ID = Reader.Item(TableField_ID)
             RC.IDPV = Reader.Item(TableField_IDPV)
-            RC.Codice = Reader.Item("Codice").ToString
-            RC.Descrizione = Reader.Item("Descrizione").ToString
+            RC.Codice = Reader.Item(TableField_Codice).ToString
+            RC.Descrizione = Reader.Item(TableField_Descrizione).ToString
             RC.CodModelloPrinter = Reader.Item(TableField_CodModelloPrinter)
             RC.CodSottoModelloPrinter = Reader.Item(TableField_CodSottoModelloPrinter)
             RC.FP_DeviceName = Reader.Item(TableField_FP_DeviceName).ToString
