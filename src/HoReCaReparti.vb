@@ -138,11 +138,9 @@ Public Class HoReCaReparti
 
         Dim SQLServer As New MSSqlServer
 
-        ' CaptionField_Codice is used here as the column name, so it must keep the same value as
-        ' TableField_Codice. Single quotes are doubled so a code like O'Neil still matches as
-        ' text.
+        ' Single quotes are doubled so a code like O'Neil still matches as text.
         Dim SQLQuery As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = '{5}'",
-                                               TableField_ID, TableName, TableField_IDPV, IDPV, CaptionField_Codice, If(Codice, String.Empty).Replace("'", "''"))
+                                               TableField_ID, TableName, TableField_IDPV, IDPV, TableField_Codice, If(Codice, String.Empty).Replace("'", "''"))
 
         ItemRepartoID = SQLServer.ExecuteScalar(SQLQuery, _DBConn)
 
@@ -187,7 +185,7 @@ Public Class HoReCaReparti
         Dim SQLServer As New MSSqlServer
 
         Dim SQLQuery As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = '{5}'",
-                                                   TableField_ID, TableName, TableField_IDPV, IDPV, CaptionField_Descrizione, Descrizione.Trim.Replace("'", "''"))
+                                                   TableField_ID, TableName, TableField_IDPV, IDPV, TableField_Descrizione, Descrizione.Trim.Replace("'", "''"))
 
         ItemRepartoID = SQLServer.ExecuteScalar(SQLQuery, _DBConn)
 
