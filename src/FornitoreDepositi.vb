@@ -212,36 +212,36 @@ Public Class FornitoreDepositi
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsDepositoForn", "@" & TableField_TimeStampCol, "@" & TableField_ID)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsDepositoForn", "@" & TableField_TimeStampCol, "@" & TableField_ID)
 
-        ReDim SPPropery.ParametersName(6), SPPropery.ParametersValue(6)
-        SPPropery.ParametersName(0) = "@" & TableField_IDFornitore
-        SPPropery.ParametersValue(0) = Item.IDFornitore
+        ReDim SPProperty.ParametersName(6), SPProperty.ParametersValue(6)
+        SPProperty.ParametersName(0) = "@" & TableField_IDFornitore
+        SPProperty.ParametersValue(0) = Item.IDFornitore
 
-        SPPropery.ParametersName(1) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(1) = Item.Descrizione
+        SPProperty.ParametersName(1) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(1) = Item.Descrizione
 
-        SPPropery.ParametersName(2) = "@" & TableField_Codice
-        SPPropery.ParametersValue(2) = Item.Codice
+        SPProperty.ParametersName(2) = "@" & TableField_Codice
+        SPProperty.ParametersValue(2) = Item.Codice
 
-        SPPropery.ParametersName(3) = "@" & TableField_IDReparti
-        SPPropery.ParametersValue(3) = String.Join("|", Item.IDReparti)
+        SPProperty.ParametersName(3) = "@" & TableField_IDReparti
+        SPProperty.ParametersValue(3) = String.Join("|", Item.IDReparti)
 
-        SPPropery.ParametersName(4) = "@" & TableField_Nota
-        SPPropery.ParametersValue(4) = Item.Nota
+        SPProperty.ParametersName(4) = "@" & TableField_Nota
+        SPProperty.ParametersValue(4) = Item.Nota
 
-        SPPropery.ParametersName(5) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(5) = Nothing
+        SPProperty.ParametersName(5) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(5) = Nothing
 
-        SPPropery.ParametersName(6) = "@" & TableField_ID
-        SPPropery.ParametersValue(6) = -1
+        SPProperty.ParametersName(6) = "@" & TableField_ID
+        SPProperty.ParametersValue(6) = -1
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.ID = CInt(SPPropery.IDFieldValue)
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.ID = CInt(SPProperty.IDFieldValue)
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -253,39 +253,39 @@ Public Class FornitoreDepositi
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdDepositoForn", "@" & TableField_TimeStampCol, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdDepositoForn", "@" & TableField_TimeStampCol, Nothing)
 
-        ReDim SPPropery.ParametersName(7), SPPropery.ParametersValue(7)
+        ReDim SPProperty.ParametersName(7), SPProperty.ParametersValue(7)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_IDFornitore
-        SPPropery.ParametersValue(1) = Item.IDFornitore
+        SPProperty.ParametersName(1) = "@" & TableField_IDFornitore
+        SPProperty.ParametersValue(1) = Item.IDFornitore
 
-        SPPropery.ParametersName(2) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(2) = Item.Descrizione
+        SPProperty.ParametersName(2) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(2) = Item.Descrizione
 
-        SPPropery.ParametersName(3) = "@" & TableField_Codice
-        SPPropery.ParametersValue(3) = Item.Codice
+        SPProperty.ParametersName(3) = "@" & TableField_Codice
+        SPProperty.ParametersValue(3) = Item.Codice
 
-        SPPropery.ParametersName(4) = "@" & TableField_IDReparti
-        SPPropery.ParametersValue(4) = String.Join("|", Item.IDReparti)
+        SPProperty.ParametersName(4) = "@" & TableField_IDReparti
+        SPProperty.ParametersValue(4) = String.Join("|", Item.IDReparti)
 
-        SPPropery.ParametersName(5) = "@" & TableField_Nota
-        SPPropery.ParametersValue(5) = Item.Nota
+        SPProperty.ParametersName(5) = "@" & TableField_Nota
+        SPProperty.ParametersValue(5) = Item.Nota
 
-        SPPropery.ParametersName(6) = "@Original" & TableField_TimeStampCol
-        SPPropery.ParametersValue(6) = Item.TimeStamp
+        SPProperty.ParametersName(6) = "@Original" & TableField_TimeStampCol
+        SPProperty.ParametersValue(6) = Item.TimeStamp
 
-        SPPropery.ParametersName(7) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(7) = Nothing
+        SPProperty.ParametersName(7) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(7) = Nothing
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -297,18 +297,18 @@ Public Class FornitoreDepositi
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelDepositoForn", Nothing, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelDepositoForn", Nothing, Nothing)
 
-        ReDim SPPropery.ParametersName(1), SPPropery.ParametersValue(1)
+        ReDim SPProperty.ParametersName(1), SPProperty.ParametersValue(1)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(1) = Item.TimeStamp
+        SPProperty.ParametersName(1) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(1) = Item.TimeStamp
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
     End Sub
 

@@ -141,27 +141,27 @@ Public Class GruppiArticoli
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsGruppoArt", "@" & TableField_TimeStampCol, "@" & TableField_ID)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsGruppoArt", "@" & TableField_TimeStampCol, "@" & TableField_ID)
 
-        ReDim SPPropery.ParametersName(3), SPPropery.ParametersValue(3)
-        SPPropery.ParametersName(0) = "@" & TableField_Codice
-        SPPropery.ParametersValue(0) = Item.Codice
+        ReDim SPProperty.ParametersName(3), SPProperty.ParametersValue(3)
+        SPProperty.ParametersName(0) = "@" & TableField_Codice
+        SPProperty.ParametersValue(0) = Item.Codice
 
-        SPPropery.ParametersName(1) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(1) = Item.Descrizione
+        SPProperty.ParametersName(1) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(1) = Item.Descrizione
 
-        SPPropery.ParametersName(2) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(2) = Nothing
+        SPProperty.ParametersName(2) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(2) = Nothing
 
-        SPPropery.ParametersName(3) = "@" & TableField_ID
-        SPPropery.ParametersValue(3) = -1
+        SPProperty.ParametersName(3) = "@" & TableField_ID
+        SPProperty.ParametersValue(3) = -1
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.ID = CInt(SPPropery.IDFieldValue)
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.ID = CInt(SPProperty.IDFieldValue)
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -173,30 +173,30 @@ Public Class GruppiArticoli
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdGruppoArt", "@" & TableField_TimeStampCol, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdGruppoArt", "@" & TableField_TimeStampCol, Nothing)
 
-        ReDim SPPropery.ParametersName(4), SPPropery.ParametersValue(4)
+        ReDim SPProperty.ParametersName(4), SPProperty.ParametersValue(4)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_Codice
-        SPPropery.ParametersValue(1) = Item.Codice
+        SPProperty.ParametersName(1) = "@" & TableField_Codice
+        SPProperty.ParametersValue(1) = Item.Codice
 
-        SPPropery.ParametersName(2) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(2) = Item.Descrizione
+        SPProperty.ParametersName(2) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(2) = Item.Descrizione
 
-        SPPropery.ParametersName(3) = "@Original" & TableField_TimeStampCol
-        SPPropery.ParametersValue(3) = Item.TimeStamp
+        SPProperty.ParametersName(3) = "@Original" & TableField_TimeStampCol
+        SPProperty.ParametersValue(3) = Item.TimeStamp
 
-        SPPropery.ParametersName(4) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(4) = Item.TimeStamp
+        SPProperty.ParametersName(4) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(4) = Item.TimeStamp
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -208,18 +208,18 @@ Public Class GruppiArticoli
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelGruppoArt", Nothing, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelGruppoArt", Nothing, Nothing)
 
-        ReDim SPPropery.ParametersName(1), SPPropery.ParametersValue(1)
+        ReDim SPProperty.ParametersName(1), SPProperty.ParametersValue(1)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(1) = Item.TimeStamp
+        SPProperty.ParametersName(1) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(1) = Item.TimeStamp
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
     End Sub
 

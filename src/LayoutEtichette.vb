@@ -268,36 +268,36 @@ Public Class LayoutEtichette
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsLayoutEtichetta", "@" & TableField_TimeStampCol, "@" & TableField_ID)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspInsLayoutEtichetta", "@" & TableField_TimeStampCol, "@" & TableField_ID)
 
-        ReDim SPPropery.ParametersName(6), SPPropery.ParametersValue(6)
-        SPPropery.ParametersName(0) = "@" & TableField_Codice
-        SPPropery.ParametersValue(0) = Item.Codice
+        ReDim SPProperty.ParametersName(6), SPProperty.ParametersValue(6)
+        SPProperty.ParametersName(0) = "@" & TableField_Codice
+        SPProperty.ParametersValue(0) = Item.Codice
 
-        SPPropery.ParametersName(1) = "@" & TableField_CodTipo
-        SPPropery.ParametersValue(1) = Item.Tipo.ToString("D")
+        SPProperty.ParametersName(1) = "@" & TableField_CodTipo
+        SPProperty.ParametersValue(1) = Item.Tipo.ToString("D")
 
-        SPPropery.ParametersName(2) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(2) = Item.Descrizione
+        SPProperty.ParametersName(2) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(2) = Item.Descrizione
 
-        SPPropery.ParametersName(3) = "@" & TableField_FileLayout
-        SPPropery.ParametersValue(3) = Item.FileLayout
+        SPProperty.ParametersName(3) = "@" & TableField_FileLayout
+        SPProperty.ParametersValue(3) = Item.FileLayout
 
-        SPPropery.ParametersName(4) = "@" & TableField_FLDefault
-        SPPropery.ParametersValue(4) = Item.Default
+        SPProperty.ParametersName(4) = "@" & TableField_FLDefault
+        SPProperty.ParametersValue(4) = Item.Default
 
-        SPPropery.ParametersName(5) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(5) = Nothing
+        SPProperty.ParametersName(5) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(5) = Nothing
 
-        SPPropery.ParametersName(6) = "@" & TableField_ID
-        SPPropery.ParametersValue(6) = -1
+        SPProperty.ParametersName(6) = "@" & TableField_ID
+        SPProperty.ParametersValue(6) = -1
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.ID = CInt(SPPropery.IDFieldValue)
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.ID = CInt(SPProperty.IDFieldValue)
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -309,39 +309,39 @@ Public Class LayoutEtichette
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdLayoutEtichetta", "@" & TableField_TimeStampCol, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspUpdLayoutEtichetta", "@" & TableField_TimeStampCol, Nothing)
 
-        ReDim SPPropery.ParametersName(7), SPPropery.ParametersValue(7)
+        ReDim SPProperty.ParametersName(7), SPProperty.ParametersValue(7)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_Codice
-        SPPropery.ParametersValue(1) = Item.Codice
+        SPProperty.ParametersName(1) = "@" & TableField_Codice
+        SPProperty.ParametersValue(1) = Item.Codice
 
-        SPPropery.ParametersName(2) = "@" & TableField_CodTipo
-        SPPropery.ParametersValue(2) = Item.Tipo.ToString("D")
+        SPProperty.ParametersName(2) = "@" & TableField_CodTipo
+        SPProperty.ParametersValue(2) = Item.Tipo.ToString("D")
 
-        SPPropery.ParametersName(3) = "@" & TableField_Descrizione
-        SPPropery.ParametersValue(3) = Item.Descrizione
+        SPProperty.ParametersName(3) = "@" & TableField_Descrizione
+        SPProperty.ParametersValue(3) = Item.Descrizione
 
-        SPPropery.ParametersName(4) = "@" & TableField_FileLayout
-        SPPropery.ParametersValue(4) = Item.FileLayout
+        SPProperty.ParametersName(4) = "@" & TableField_FileLayout
+        SPProperty.ParametersValue(4) = Item.FileLayout
 
-        SPPropery.ParametersName(5) = "@" & TableField_FLDefault
-        SPPropery.ParametersValue(5) = Item.Default
+        SPProperty.ParametersName(5) = "@" & TableField_FLDefault
+        SPProperty.ParametersValue(5) = Item.Default
 
-        SPPropery.ParametersName(6) = "@Original" & TableField_TimeStampCol
-        SPPropery.ParametersValue(6) = Item.TimeStamp
+        SPProperty.ParametersName(6) = "@Original" & TableField_TimeStampCol
+        SPProperty.ParametersValue(6) = Item.TimeStamp
 
-        SPPropery.ParametersName(7) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(7) = Nothing
+        SPProperty.ParametersName(7) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(7) = Nothing
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
         ' Aggiorno gli oggetti di ritorno
-        Item.TimeStamp = SPPropery.TimeStampFieldValue
+        Item.TimeStamp = SPProperty.TimeStampFieldValue
 
     End Sub
 
@@ -353,18 +353,18 @@ Public Class LayoutEtichette
         Dim DBMng As New TPSqlServer.MSSqlServer
 
         ' Definisco il nome della stored procedure
-        Dim SPPropery As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelLayoutEtichetta", Nothing, Nothing)
+        Dim SPProperty As New TPSqlServer.MSSqlServer.StoredProcedureProperty("uspDelLayoutEtichetta", Nothing, Nothing)
 
-        ReDim SPPropery.ParametersName(1), SPPropery.ParametersValue(1)
+        ReDim SPProperty.ParametersName(1), SPProperty.ParametersValue(1)
 
-        SPPropery.ParametersName(0) = "@" & TableField_ID
-        SPPropery.ParametersValue(0) = Item.ID
+        SPProperty.ParametersName(0) = "@" & TableField_ID
+        SPProperty.ParametersValue(0) = Item.ID
 
-        SPPropery.ParametersName(1) = "@" & TableField_TimeStampCol
-        SPPropery.ParametersValue(1) = Item.TimeStamp
+        SPProperty.ParametersName(1) = "@" & TableField_TimeStampCol
+        SPProperty.ParametersValue(1) = Item.TimeStamp
 
         ' Eseguo la stored
-        DBMng.ExecStoredProcedure(SPPropery, _DBConn, , 360)
+        DBMng.ExecStoredProcedure(SPProperty, _DBConn, , 360)
 
     End Sub
 
